@@ -1,4 +1,3 @@
-Imports BricscadApp = Bricscad.ApplicationServices.Core.Application
 
 Imports TORTERIO.TORTERIOTools
 Imports TORTERIO.TORTERIOAcadConn

@@ -1,8 +1,8 @@
-Imports Autodesk.AutoCAD.ApplicationServices
-Imports Autodesk.AutoCAD.ApplicationServices.Core
-Imports Autodesk.AutoCAD.DatabaseServices
-Imports Autodesk.AutoCAD.EditorInput
-Imports Autodesk.AutoCAD.Runtime
+Imports Bricscad.ApplicationServices
+Imports Bricscad.ApplicationServices.Core
+Imports Teigha.DatabaseServices
+Imports Bricscad.EditorInput
+Imports Teigha.Runtime
 
 <Serializable()> _
 Public Class AcScriptObjects_USERSPEC_FSW_WindowRep
@@ -55,7 +55,7 @@ Public Class AcScriptObjects_USERSPEC_FSW_WindowRep
         Return ret
     End Function
 
-    Public Overrides Function executeFunction(ByVal AcadDoc As [Autodesk].AutoCAD.ApplicationServices.Document) As Boolean
+    Public Overrides Function executeFunction(ByVal AcadDoc As Bricscad.ApplicationServices.Document) As Boolean
         Dim ret As Boolean
         Dim Tr As Transaction = Nothing
         Dim Lock As DocumentLock = Nothing
@@ -64,20 +64,20 @@ Public Class AcScriptObjects_USERSPEC_FSW_WindowRep
             Tr = AcadDoc.Database.TransactionManager.StartTransaction
             Lock = AcadDoc.LockDocument
 
-            Dim oBlkTbl As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(Tr, AcadDoc.Database, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
+            Dim oBlkTbl As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(Tr, AcadDoc.Database, Teigha.DatabaseServices.OpenMode.ForWrite)
 
             ' Fensterachsen und Türachsen auslesen
             Dim ssetBlockReferencesPBP As SelectionSet = TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, "FENSTERACHSE,TÜRACHSE", "*", True, False, "")
-            Dim ColBlockReferences As DBObjectCollection = TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ssetBlockReferencesPBP, Tr, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
+            Dim ColBlockReferences As DBObjectCollection = TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ssetBlockReferencesPBP, Tr, Teigha.DatabaseServices.OpenMode.ForWrite)
 
             For Each block_ As BlockReference In ColBlockReferences
 
-                For Each atrID As [Autodesk].AutoCAD.DatabaseServices.ObjectId In block_.AttributeCollection
-                    Dim atref As AttributeReference = Tr.GetObject(atrID, Autodesk.AutoCAD.DatabaseServices.OpenMode.ForWrite)
-                    Dim ZentrumText As Autodesk.AutoCAD.Geometry.Point3d = atref.Position()
+                For Each atrID As Teigha.DatabaseServices.ObjectId In block_.AttributeCollection
+                    Dim atref As AttributeReference = Tr.GetObject(atrID, Teigha.DatabaseServices.OpenMode.ForWrite)
+                    Dim ZentrumText As Teigha.Geometry.Point3d = atref.Position()
                     ' Every attribute, including the ones left in place, gets the world Z axis
                     ' as its normal.
-                    atref.Normal = New Autodesk.AutoCAD.Geometry.Vector3d(0.0, 0.0, 1.0)
+                    atref.Normal = New Teigha.Geometry.Vector3d(0.0, 0.0, 1.0)
                     ' Block rotation in whole degrees, rounded by CInt; for example, a
                     ' rotation of π/2 gives 90. Only the 71–109 and 161–199 bands are treated
                     ' as "about 90" and "about 180".

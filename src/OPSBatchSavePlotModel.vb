@@ -476,7 +476,7 @@ Public Class AcScriptObjects_XRefStapel
                 ' the match ignores case.
                 If p.ToLower Like pSearchFilter.ToLower Then
 
-                    If insertXRef(Nothing, AcadDoc, f, New Point3d(0, 0, count * StapelDist), "XRef") Then
+                    If insertXRef(Nothing, AcadDoc, f, New Point3d(0, 0, count * StapelDist), pDestLayer) Then
                         AcadDoc.Editor.WriteMessage("Datei eingefügt: " & f)
                         count+=1
                     Else
