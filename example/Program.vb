@@ -13,7 +13,7 @@ Public Module Program
     Public ReadOnly Property FunctionAssembly As Assembly = GetType(CBoxBase).Assembly
 
     Public Function Main(args As String()) As Integer
-        Console.OutputEncoding = Text.Encoding.UTF8
+        Console.OutputEncoding = New Text.UTF8Encoding(False)
         If args.Length = 1 AndAlso args(0) = "list" Then
             ListFunctions().ForEach(AddressOf Console.WriteLine)
             Return 0

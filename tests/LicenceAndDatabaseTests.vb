@@ -1,0 +1,61 @@
+Imports System.Configuration
+Imports System.Data.Common
+Imports System.Globalization
+Imports System.Threading
+Imports Teigha.DatabaseServices
+
+''' <summary>J16, refused by the licence server's stand-in, and J22, whose floor codes come from PostgreSQL.</summary>
+Public Class LicenceAndDatabaseTests
+
+    <Fact>
+    Public Sub J16_Text2BlockWithoutActivationSaysSoAndChangesNothing()
+        Dim before As CultureInfo = Thread.CurrentThread.CurrentUICulture
+        Try
+            For Each culture As String In {"en-US", "de-DE"}
+                Thread.CurrentThread.CurrentUICulture = New CultureInfo(culture)
+                Dim file As String = Write("t2b.dwg",
+                    "<block name='*Model_Space'>
+                       <insert block='ROOM' layer='BLOCKS' position='0,0,0'><attrib tag='NAME' string='old'/></insert>
+                       <text layer='TEXTS' position='1,0,0' string='EG-01'/>
+                     </block>")
+                Assert.False(Run(file, "AcScriptObjects_TORTERIOText2Block", "BlockLayer=BLOCKS", "TextLayer=TEXTS", "BlockAttribute=NAME"))
+                Assert.Contains(If(culture = "de-DE", "Modul nicht aktiviert.", "Module not activated."), Output)
+                Assert.Equal("old", Atts(Entities(Read(file)).OfType(Of BlockReference).Single())("NAME").TextString)
+            Next
+        Finally
+            Thread.CurrentThread.CurrentUICulture = before
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub J22_IDGenBigGeschTranslatesTheFloorCodeThroughTheDatabase()
+        Dim setting As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("WeldezaOleDb")
+        Using con As DbConnection = DbProviderFactories.GetFactory(setting.ProviderName).CreateConnection()
+            con.ConnectionString = setting.ConnectionString
+            con.Open()
+            Execute(con, "DELETE FROM BIGCAFM_FM_GESCHOSS_CODES WHERE CODE = ?", "OG1")
+            Execute(con, "INSERT INTO BIGCAFM_FM_GESCHOSS_CODES (CODE, Ebene) VALUES (?, ?)", "OG1", "01")
+        End Using
+        Dim file As String = Write("a_b_c_d_OG1.dwg",
+            "<block name='*Model_Space'>
+               <insert block='BodenBIG4_mod' layer='B_126A' position='0,0,0'>
+                 <attrib tag='Nummer' string='012345' height='0.25'/><attrib tag='RAUM_ID' string='old'/>
+               </insert>
+             </block>")
+        Assert.True(Run(file, "AcScriptObjects_IDGenBigGesch"))
+        Assert.Equal("090881-001-01-012-345", Atts(Entities(Read(file)).OfType(Of BlockReference).Single())("RAUM_ID").TextString)
+    End Sub
+
+    Private Sub Execute(con As DbConnection, sql As String, ParamArray values As String())
+        Using cmd As DbCommand = con.CreateCommand()
+            cmd.CommandText = sql
+            For Each v As String In values
+                Dim p As DbParameter = cmd.CreateParameter()
+                p.Value = v
+                cmd.Parameters.Add(p)
+            Next
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+End Class
