@@ -129,20 +129,20 @@ Public Class AcScriptObjects_DRALAZO_CombinePolys
                                 Polyglob.AddVertexAt(0, Polycheck.GetPoint2dAt(1), 0, Polyglob.ConstantWidth, Polyglob.ConstantWidth)
                                 Polycheck.Erase()
                             End If
-                            If Polyglob.GetPoint2dAt(0) = Polycheck.GetPoint2dAt(1) Then
+                            If Not Polycheck.IsErased AndAlso Polyglob.GetPoint2dAt(0) = Polycheck.GetPoint2dAt(1) Then
                                 Polyglob.AddVertexAt(0, Polycheck.GetPoint2dAt(0), 0, Polyglob.ConstantWidth, Polyglob.ConstantWidth)
                                 Polycheck.Erase()
                             End If
 
                             ' The last index is read again here because the checks above may
                             ' already have added a vertex.
-                            If Polyglob.GetPoint2dAt(Polyglob.NumberOfVertices - 1) = Polycheck.GetPoint2dAt(0) Then
+                            If Not Polycheck.IsErased AndAlso Polyglob.GetPoint2dAt(Polyglob.NumberOfVertices - 1) = Polycheck.GetPoint2dAt(0) Then
                                 ' Inserting at index NumberOfVertices appends after the current
                                 ' last vertex.
                                 Polyglob.AddVertexAt(Polyglob.NumberOfVertices, Polycheck.GetPoint2dAt(1), 0, Polyglob.ConstantWidth, Polyglob.ConstantWidth)
                                 Polycheck.Erase()
                             End If
-                            If Polyglob.GetPoint2dAt(Polyglob.NumberOfVertices - 1) = Polycheck.GetPoint2dAt(1) Then
+                            If Not Polycheck.IsErased AndAlso Polyglob.GetPoint2dAt(Polyglob.NumberOfVertices - 1) = Polycheck.GetPoint2dAt(1) Then
                                 Polyglob.AddVertexAt(Polyglob.NumberOfVertices, Polycheck.GetPoint2dAt(0), 0, Polyglob.ConstantWidth, Polyglob.ConstantWidth)
                                 Polycheck.Erase()
                             End If
