@@ -9,7 +9,6 @@ Namespace Teigha.DatabaseServices
     Public Enum OpenMode
         ForRead = 0
         ForWrite = 1
-        ForNotify = 2
     End Enum
 
     Public Enum DwgVersion
@@ -94,10 +93,6 @@ Namespace Teigha.DatabaseServices
         End Sub
         Public Sub [Erase](erasing As Boolean)
             pErased = erasing
-        End Sub
-        Public Sub UpgradeOpen()
-        End Sub
-        Public Sub DowngradeOpen()
         End Sub
         ''' <summary>Compile-time only: no extension dictionaries are kept.</summary>
         Public ReadOnly Property ExtensionDictionary As ObjectId

@@ -44,11 +44,6 @@ Namespace Teigha.DatabaseServices
         End Property
         Public Property Color As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
         Public Property Linetype As String = "ByLayer"
-        Public ReadOnly Property BlockId As ObjectId
-            Get
-                Return OwnerId
-            End Get
-        End Property
         Public ReadOnly Property GeometricExtents As Extents3d
             Get
                 Dim pts As List(Of Point3d) = DefiningPoints().ToList()

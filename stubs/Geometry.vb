@@ -89,15 +89,6 @@ Namespace Teigha.Geometry
         Public Function CrossProduct(v As Vector3d) As Vector3d
             Return New Vector3d(Y * v.Z - Z * v.Y, Z * v.X - X * v.Z, X * v.Y - Y * v.X)
         End Function
-        Public Function GetNormal() As Vector3d
-            Return Me / Length
-        End Function
-        Public Shared Operator *(v As Vector3d, f As Double) As Vector3d
-            Return New Vector3d(v.X * f, v.Y * f, v.Z * f)
-        End Operator
-        Public Shared Operator /(v As Vector3d, f As Double) As Vector3d
-            Return New Vector3d(v.X / f, v.Y / f, v.Z / f)
-        End Operator
         Public Shared Operator -(v As Vector3d) As Vector3d
             Return New Vector3d(-v.X, -v.Y, -v.Z)
         End Operator

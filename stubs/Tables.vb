@@ -70,11 +70,6 @@ Namespace Teigha.DatabaseServices
                 Return PathName <> ""
             End Get
         End Property
-        Public ReadOnly Property IsAnonymous As Boolean
-            Get
-                Return Name.StartsWith("*") AndAlso Not Name.StartsWith("*Model_Space", StringComparison.OrdinalIgnoreCase) AndAlso Not Name.StartsWith("*Paper_Space", StringComparison.OrdinalIgnoreCase)
-            End Get
-        End Property
         Public Function AppendEntity(ent As Entity) As ObjectId
             pDatabase.AddObject(ent, ObjectId)
             Entities.Add(ent.ObjectId)
@@ -94,8 +89,6 @@ Namespace Teigha.DatabaseServices
         Public Property LinetypeObjectId As ObjectId
         Public Property IsFrozen As Boolean
         Public Property IsOff As Boolean
-        Public Property IsLocked As Boolean
-        Public Property IsPlottable As Boolean = True
         Public Property LineWeight As Integer = -3
         ''' <summary>The linetype's name, or Continuous when none is set.</summary>
         Friend ReadOnly Property LinetypeName As String
