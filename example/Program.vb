@@ -4,7 +4,7 @@ Imports TORTERIO.CBox
 
 ''' <summary>
 ''' Does the add-in host's part for the functions of TORTERIOCBox.dll, on the CAD system's stand-in:
-'''   list                                               group, display name and first description line of each function
+'''   list                                               group, display name and description of each function
 '''   run drawing.dwg FunctionClass [Property=Value ...]  runs one function on the drawing and saves it in place
 ''' </summary>
 Public Module Program
@@ -26,11 +26,11 @@ Public Module Program
         Return 2
     End Function
 
-    ''' <summary>One line per function: group (in the user's UI language) | display name | first line of the description.</summary>
+    ''' <summary>One line per function: group (in the user's UI language) | display name | description, its line breaks turned into spaces.</summary>
     Public Function ListFunctions() As List(Of String)
         Return FunctionAssembly.GetTypes().Where(Function(t) t.IsSubclassOf(GetType(CBoxBase)) AndAlso Not t.IsAbstract).
             Select(Function(t) DirectCast(Activator.CreateInstance(t), CBoxBase)).
-            Select(Function(f) f.AcScriptItemGroupName & " | " & f.AcScriptItemName_DISPLAY & " | " & f.AcScriptItemDescription.Split({vbCr, vbLf}, StringSplitOptions.None)(0).Trim()).
+            Select(Function(f) f.AcScriptItemGroupName & " | " & f.AcScriptItemName_DISPLAY & " | " & String.Join(" ", f.AcScriptItemDescription.Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim()))).
             OrderBy(Function(s) s).ToList()
     End Function
 

@@ -122,7 +122,7 @@ Public Class AcScriptObjects_DRALAZO_CombinePolys
                             ' Start meets start: the candidate's other point is prepended. For
                             ' example, reference (0,0)-(5,0) and candidate (0,0)-(0,3) become
                             ' (0,3),(0,0),(5,0).
-                            If Polyglob.GetPoint2dAt(0) = Polycheck.GetPoint2dAt(0) Then
+                            If Not Polycheck.IsErased AndAlso Polyglob.GetPoint2dAt(0) = Polycheck.GetPoint2dAt(0) Then
                                 ' Only candidate vertices 0 and 1 are read, so candidates are
                                 ' expected to be two-vertex polylines like those made by the block
                                 ' conversion. New vertices take the reference's constant width.

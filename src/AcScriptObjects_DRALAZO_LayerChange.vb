@@ -15,7 +15,7 @@ Public Class AcScriptObjects_DRALAZO_LayerChange
     ''' <summary>
     ''' Looked up in the drawing's linetype table exactly as written.
     ''' </summary>
-    Private pLinetypename As String = "Continous"
+    Private pLinetypename As String = "Continuous"
 
     ''' <summary>
     '''     Returns the Item-Name as String (each item should have a unique ItemName). Reserved words are: DEFAULT_USERSPEC, DEFAULT_TORTERIO, DEFAULT_TORTERIO_ADMIN!!

@@ -92,6 +92,7 @@
                         Else
                             ' Without a destination layer the parts keep their own layers.
                             blockReference.ExplodeToOwnerSpace()
+                            blockReference.Erase()
                         End If
                     End If
                 End If

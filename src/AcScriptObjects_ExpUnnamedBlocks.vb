@@ -69,6 +69,7 @@
                     ' anonymous record, so its Name contains "*" and it is exploded too.
                     If blockReference.Name.Contains("*") Then
                         blockReference.ExplodeToOwnerSpace()
+                        blockReference.Erase()
                     End If
                 End If
             Next

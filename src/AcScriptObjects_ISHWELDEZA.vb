@@ -419,6 +419,7 @@ End Class
             ' This runs only after all commands have been sent. It freezes and switches off
             ' again the layers that LayerStat_Save opened.
             LayerStat_Restore(AcadDoc)
+            Return True
 
         Catch ex As System.Exception
             acTransaction.Dispose()

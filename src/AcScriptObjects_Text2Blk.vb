@@ -281,6 +281,7 @@ Category("Function-Details")> _
             ' block inserted.
             ta.Commit()
             dl.Dispose()
+            Return True
 
         Catch ex As Exception
             ta.Dispose()

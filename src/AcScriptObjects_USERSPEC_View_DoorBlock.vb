@@ -73,7 +73,7 @@ Public Class AcScriptObjects_USERSPEC_View_DoorBlock
             pDocLock = AcadDoc.LockDocument
 
             Dim myCurrentSpace As BlockTableRecord = TORTERIOAcTools.getModelSpace(trans, AcadDoc.Database, OpenMode.ForWrite)
-            Dim sset As SelectionSet = TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, pSourceBlkLayer, pSourceBlkName, True, False, "")
+            Dim sset As SelectionSet = TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, pSourceBlkName, pSourceBlkLayer, True, False, "")
             Dim dbcoll As DBObjectCollection = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(sset, trans, OpenMode.ForWrite)
             ' The destination layer is resolved once before the loop, so all kept polylines
             ' share the same layer ID.

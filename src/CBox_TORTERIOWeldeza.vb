@@ -434,7 +434,7 @@ Public Class AcScriptObjects_IDGenBigGesch
                     Dim NewAttRef As New AttributeReference(New Point3d(0, 0, 0), RaumID, "RAUM_ID", AttStyleID)
                     NewAttRef.Layer = pNewLayer
                     NewAttRef.Height = AttHeight
-                    NewAttRef.Position = New Point3d(NewAttRef.Position.X, NewAttRef.Position.Y - (AttHeight * 1.5), 0)
+                    NewAttRef.Position = New Point3d(AttrefAnmerkung.Position.X, AttrefAnmerkung.Position.Y - (AttHeight * 1.5), 0)
                     Ref.AttributeCollection.AppendAttribute(NewAttRef)
                 End If
 

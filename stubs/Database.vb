@@ -92,6 +92,7 @@ Namespace Teigha.DatabaseServices
             [Erase](True)
         End Sub
         Public Sub [Erase](erasing As Boolean)
+            If erasing AndAlso TypeOf Me Is LayerTableRecord AndAlso DirectCast(Me, LayerTableRecord).Name = "0" Then Throw New Runtime.Exception("eCannotBeErased: layer 0")
             pErased = erasing
         End Sub
         ''' <summary>Compile-time only: no extension dictionaries are kept.</summary>

@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.Threading
 Imports Teigha.DatabaseServices
 
-''' <summary>J0, the host's list of functions, and J5, the first function run through the example.</summary>
+''' <summary>J0, the host's list of functions with their descriptions, and J5, the first function run through the example.</summary>
 Public Class BuildTests
 
     <Fact>
@@ -14,10 +14,10 @@ Public Class BuildTests
             Thread.CurrentThread.CurrentUICulture = New CultureInfo("en-US")
             Dim english As List(Of String) = CBoxExample.Program.ListFunctions()
             Assert.Equal(26, german.Count)
-            Assert.Contains("Kundenspezifisch | DRALAZO-KilDoublePoly | Kundenspezifisch:", german)
-            Assert.Contains("Blöcke und Attribute | Text zu Block finden | Blöcke und Attribute:", german)
-            Assert.Contains("Customer specific | DRALAZO-KilDoublePoly | Customer specific:", english)
-            Assert.Contains("Blocks and attributes | Find Text to block | Blocks and attributes:", english)
+            Assert.Contains("Kundenspezifisch | DRALAZO-KilDoublePoly | Kundenspezifisch: Bereinigt doppelte Polys", german)
+            Assert.Contains("Blöcke und Attribute | Text zu Block finden | Blöcke und Attribute: Text zu Block finden", german)
+            Assert.Contains("Customer specific | DRALAZO-KilDoublePoly | Customer specific: Bereinigt doppelte Polys", english)
+            Assert.Contains("Blocks and attributes | Find Text to block | Blocks and attributes: Find Text to block", english)
             Assert.DoesNotContain(german.Concat(english), Function(line) line.Contains("%INTERN%"))
         Finally
             Thread.CurrentThread.CurrentUICulture = before

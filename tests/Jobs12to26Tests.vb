@@ -61,7 +61,7 @@ Public Class Jobs12to26Tests
     Public Sub J14_3DSimLegenSendsTheCommandsComputedFromTheUcsAndRefreezesTheLayer()
         Dim file As String = Write("sim.dwg", "<ucs origin='0,0,0' xaxis='1,0,0' yaxis='0,0.8,-0.6'/><layer name='EIS' frozen='true'/>
             <block name='*Model_Space'><line layer='EIS' start='0,0' end='1,0'/><line layer='OFFEN' start='0,0' end='0,1'/></block>")
-        Run(file, "AcScriptObjects_3DSim_Legen")
+        Assert.True(Run(file, "AcScriptObjects_3DSim_Legen"))
         Dim log As List(Of String) = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.CommandLog
         Assert.Equal(5, log.Count)
         Assert.Equal("bks" & vbCr & "ry" & vbCr & "90" & vbCr, log(0))
@@ -96,7 +96,7 @@ Public Class Jobs12to26Tests
             String.Concat({"RAUMNUTZUNG", "FLAECHE", "TUERSCHILDNUMMER", "RAUM_ID"}.Select(Function(t) $"<attdef tag='{t}' string='?'/>")) & "</block>
             <block name='*Model_Space'><text layer='RAUM-BESCHRIFTUNG' string='EG-01' position='1,2' rotation='30'/>
             <text layer='RAUM-BESCHRIFTUNG' string='EG-02' position='8,2'/><text layer='RAUM-BESCHRIFTUNG' string='XX' position='20,2'/></block>")
-        Run(file, "AcScriptObjects_Text2Blk", "CSVFile=" & csv)
+        Assert.True(Run(file, "AcScriptObjects_Text2Blk", "CSVFile=" & csv))
         Dim brs As List(Of BlockReference) = Refs(file)
         Assert.Equal(2, brs.Count)
         Assert.All(brs, Sub(b) Assert.Equal("B_HB_RA_EINF_B", b.Layer))
@@ -126,9 +126,10 @@ Public Class Jobs12to26Tests
 
     <Fact>
     Public Sub J19_ViewDoorBlockKeepsTheFirstExplodedPolylineAndFillsRkvTpAndAks()
-        Dim file As String = Write("door.dwg", "<block name='TUER'><line start='0,0' end='1,0'/>
-            <polyline><vertex at='0,0'/><vertex at='1,0'/><vertex at='1,2'/></polyline><polyline><vertex at='5,5'/><vertex at='6,6'/></polyline></block>
-            <block name='*Model_Space'><insert block='TUER' layer='GAR-61-B0-xxx-TURNUMMER' position='100,50' rotation='90'>" & Attribs("GAR-TP-Standort=A", "GAR-TP-Objekt=B",
+        Dim door As String = "<line start='0,0' end='1,0'/><polyline><vertex at='0,0'/><vertex at='1,0'/><vertex at='1,2'/></polyline><polyline><vertex at='5,5'/><vertex at='6,6'/></polyline>"
+        Dim file As String = Write("door.dwg", $"<block name='TUER'>{door}</block><block name='GAR-61-B0-xxx-TURNUMMER'>{door}</block>
+            <block name='*Model_Space'><insert block='TUER' layer='TUEREN'/><insert block='TUER' layer='ANDERE' position='50,0'/>
+            <insert block='GAR-61-B0-xxx-TURNUMMER' layer='X' position='100,50' rotation='90'>" & Attribs("GAR-TP-Standort=A", "GAR-TP-Objekt=B",
             "GAR-TP-Anlagengruppe=C", "GAR-TP-Anlagennummer=01", "GAR-TP-Baugruppe=D", "GAR-TP-Baugruppennummer=02", "GAR-TURNUMMER-BAUTEIL=B1",
             "GAR-TURNUMMER-EBENE=E2", "GAR-TURNUMMER-MODUL=M3", "GAR-TURNUMMER-AKS-NR=10", "GAR-TURNUMMER-NUMMER=5", "RKV-TP=", "RKV-AKS=") & "</insert></block>")
         Assert.True(Run(file, "AcScriptObjects_USERSPEC_View_DoorBlock"))
@@ -138,9 +139,12 @@ Public Class Jobs12to26Tests
         Assert.Equal(3, pl.NumberOfVertices)
         Near(New Point3d(98, 51, 0), pl.GetPoint3dAt(2))
         Assert.Empty(ents.OfType(Of Line))
-        Dim br As BlockReference = ents.OfType(Of BlockReference).Single()
+        Dim br As BlockReference = ents.OfType(Of BlockReference).Single(Function(b) b.Layer = "X")
         Assert.Equal("AB.C01.D02", Att(br, "RKV-TP"))
         Assert.Equal("B1 E2 M3 10.5", Att(br, "RKV-AKS"))
+        ' Block name and layer filters: only TUER references on TUEREN.
+        Assert.True(Run(file, "AcScriptObjects_USERSPEC_View_DoorBlock", "SourceBlkName=TUER", "SourceBlkLayer=TUEREN"))
+        Assert.Equal({"(98,51)", "(1,2)"}, Entities(Read(file)).OfType(Of Polyline).Select(Function(p) p.GetPoint2dAt(2).ToString()))
     End Sub
 
     <Fact>

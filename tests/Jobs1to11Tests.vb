@@ -64,6 +64,13 @@ Public Class Jobs1to11Tests
                <polyline layer='BRANDABSCHNITTE_2014'><vertex at='0,0'/><vertex at='0,3'/></polyline></block>")
         Assert.True(Run(file, "AcScriptObjects_DRALAZO_CombinePolys"))
         Assert.Equal({"Polyline BRANDABSCHNITTE_2014 0,3 0,0 5,0"}, Entities(Read(file)).Select(AddressOf Show))
+        ' A candidate already joined (start meets end) is not joined again at its start.
+        file = Write("combine.dwg", "<block name='*Model_Space'>
+               <polyline layer='BRANDABSCHNITTE_2014'><vertex at='0,0'/><vertex at='5,0'/></polyline>
+               <polyline layer='BRANDABSCHNITTE_2014'><vertex at='5,5'/><vertex at='10,5'/></polyline>
+               <polyline layer='BRANDABSCHNITTE_2014'><vertex at='5,5'/><vertex at='5,0'/></polyline></block>")
+        Assert.True(Run(file, "AcScriptObjects_DRALAZO_CombinePolys"))
+        Assert.Equal({"Polyline BRANDABSCHNITTE_2014 0,0 5,0 5,5", "Polyline BRANDABSCHNITTE_2014 5,5 10,5"}, Entities(Read(file)).Select(AddressOf Show))
     End Sub
 
     <Fact>
@@ -75,10 +82,10 @@ Public Class Jobs1to11Tests
                <polyline layer='Brandschnitte BRS Plan' color='3'><vertex at='0,0'/><vertex at='0,1'/></polyline>
                <line color='5' linetype='DASHED' start='0,0' end='1,1'/></block>")
         Dim before As String = Resaved(file)
-        Assert.False(Run(file, "AcScriptObjects_DRALAZO_LayerChange"))
+        Assert.False(Run(file, "AcScriptObjects_DRALAZO_LayerChange", "Linetypename=FEHLT"))
         Assert.Equal(before, IO.File.ReadAllText(file))
 
-        Assert.True(Run(file, "AcScriptObjects_DRALAZO_LayerChange", "Linetypename=Continuous"))
+        Assert.True(Run(file, "AcScriptObjects_DRALAZO_LayerChange"))
         Dim db As Database = Read(file)
         Dim layer As LayerTableRecord = Record(Of LayerTableRecord)(db, db.LayerTableId, "Brandschnitte BRS Plan")
         Assert.Equal(30, layer.Color.ColorIndex)
@@ -130,6 +137,12 @@ Public Class Jobs1to11Tests
         Assert.Equal({"Line 0 0,0 3,0", "B K"}, Entities(db).Select(AddressOf Show))
         Assert.Equal({"C"}, Atts(Entities(db).OfType(Of BlockReference).Single()).Keys)
         Assert.Equal({"Line K 0,0 3,0"}, Entities(db, "B").Select(AddressOf Show))
+        ' Layer 0 cannot be erased: with it off, the run fails and every layer's erasure is undone.
+        file = Write("frozen.dwg", "<layer name='0' off='true'/><layer name='F' frozen='true'/>
+             <block name='*Model_Space'><line start='0,0' end='3,0'/><line layer='F' start='0,0' end='1,0'/></block>")
+        Dim before As String = Resaved(file)
+        Assert.False(Run(file, "AcScriptObjects_DeleteFrozenLayers"))
+        Assert.Equal(before, IO.File.ReadAllText(file))
     End Sub
 
     <Fact>
@@ -143,7 +156,7 @@ Public Class Jobs1to11Tests
 
         file = Write("exp.dwg", body)
         Assert.True(Run(file, "AcScriptObjects_ExpBlocksByName", "BlkNameFilter=tür*"))
-        Assert.Equal({"TÜR_01 0", "FENSTER 0", "Line A 10,5 10,7", "Text B 8,7 t"}, Entities(Read(file)).Select(AddressOf Show))
+        Assert.Equal({"FENSTER 0", "Line A 10,5 10,7", "Text B 8,7 t"}, Entities(Read(file)).Select(AddressOf Show))
     End Sub
 
     <Fact>
@@ -152,7 +165,7 @@ Public Class Jobs1to11Tests
              <block name='NAMED'><line start='0,0' end='3,0'/></block>
              <block name='*Model_Space'><insert block='*U12' position='5,5'/><insert block='NAMED'/></block>")
         Assert.True(Run(file, "AcScriptObjects_ExpUnnamedBlocks"))
-        Assert.Equal({"*U12 0", "NAMED 0", "Line A 5,5 6,5"}, Entities(Read(file)).Select(AddressOf Show))
+        Assert.Equal({"NAMED 0", "Line A 5,5 6,5"}, Entities(Read(file)).Select(AddressOf Show))
     End Sub
 
     <Fact>

@@ -39,11 +39,19 @@ Public Class LicenceAndDatabaseTests
         Dim file As String = Write("a_b_c_d_OG1.dwg",
             "<block name='*Model_Space'>
                <insert block='BodenBIG4_mod' layer='B_126A' position='0,0,0'>
-                 <attrib tag='Nummer' string='012345' height='0.25'/><attrib tag='RAUM_ID' string='old'/>
+                 <attrib tag='Nummer' string='012345' height='0.5'/><attrib tag='RAUM_ID' string='old'/>
+               </insert>
+               <insert block='BodenBIG4_mod' layer='B_126A' position='100,50,0'>
+                 <attrib tag='Nummer' string='111222' position='100,50,0'/><attrib tag='W_m3' string='9' position='101,48,0'/>
                </insert>
              </block>")
         Assert.True(Run(file, "AcScriptObjects_IDGenBigGesch"))
-        Assert.Equal("090881-001-01-012-345", Atts(Entities(Read(file)).OfType(Of BlockReference).Single())("RAUM_ID").TextString)
+        Dim brs As BlockReference() = Entities(Read(file)).OfType(Of BlockReference).ToArray()
+        Assert.Equal("090881-001-01-012-345", Atts(brs(0))("RAUM_ID").TextString)
+        ' A block without RAUM_ID gets a new one 1.5 text heights below its W_m3 attribute.
+        Dim neu As AttributeReference = Atts(brs(1))("RAUM_ID")
+        Assert.Equal("090881-001-01-111-222", neu.TextString)
+        Assert.Equal(New Teigha.Geometry.Point3d(101, 47.25, 0), neu.Position)
     End Sub
 
     Private Sub Execute(con As DbConnection, sql As String, ParamArray values As String())
