@@ -93,9 +93,11 @@ Public Class AcScriptObjects_CALREVEX_HIDChange
 
     Public Overrides Function executeFunction(ByVal AcadDoc As Document) As Boolean
 
+        Dim db As Database = Nothing
+        Dim trans As Transaction = Nothing
         Try
             ' Fields used per row: 0 old ID, 1 new ID, 2 drawing path, 3 block name, 5 attribute
-            ' tag. A row with fewer than six fields raises an exception that ends the whole run.
+            ' tag. A row with fewer than six fields, such as an empty last line, is skipped.
             Dim lines As String() = System.IO.File.ReadAllLines(pCSVFile)
 
             Dim lastpath As String = ""
@@ -129,8 +131,6 @@ Public Class AcScriptObjects_CALREVEX_HIDChange
                 Next
             End If
 
-            Dim db As Database = Nothing
-            Dim trans As Transaction = Nothing
             Dim modsp As BlockTableRecord = Nothing
 
             ' Rows must be grouped by drawing path. A drawing is opened when the path differs from
@@ -139,7 +139,7 @@ Public Class AcScriptObjects_CALREVEX_HIDChange
                 Dim ln As String = lines(i)
                 Dim splitted() As String = ln.Split(";")
                 ' The header row is recognised by its first field only.
-                If splitted(0) = "OLD_HID" Then
+                If splitted(0) = "OLD_HID" OrElse splitted.Length < 6 Then
 
                 Else
                     Dim filepath As String = splitted(2)
@@ -165,6 +165,7 @@ Public Class AcScriptObjects_CALREVEX_HIDChange
                             ' read in.
                             db.SaveAs(db.Filename, DwgVersion.AC1027)
                             File.AppendAllText(filelog, db.Filename & vbCrLf)
+                            db.Dispose()
                         End If
 
                         If File.Exists(filepath) Then
@@ -212,6 +213,7 @@ Public Class AcScriptObjects_CALREVEX_HIDChange
 
                 db.SaveAs(db.Filename, DwgVersion.AC1027)
                 File.AppendAllText(filelog, db.Filename & vbCrLf)
+                db.Dispose()
 
             End If
             ' All rows, including the header and skipped rows, go to ChangedHID.log.
@@ -220,6 +222,8 @@ Public Class AcScriptObjects_CALREVEX_HIDChange
 
             Return True
         Catch ex As Exception
+            If trans IsNot Nothing Then trans.Dispose()
+            If db IsNot Nothing Then db.Dispose()
             MsgBox(ex.ToString)
             Return False
         End Try

@@ -158,6 +158,7 @@ Public Class AcScriptObjects_DRALAZO_Blk2Polyline
 
 
             _trans.Commit()
+            _trans.Dispose()
 
             _dLock.Dispose()
             _ret = True

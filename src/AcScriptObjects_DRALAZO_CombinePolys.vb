@@ -156,6 +156,7 @@ _jump:
             End If
             ' All extensions and erasures are kept together only if the run reaches this point.
             _trans.Commit()
+            _trans.Dispose()
 
             _dLock.Dispose()
             _ret = True

@@ -155,6 +155,7 @@ _jump:
                 End If
             End If
             _trans.Commit()
+            _trans.Dispose()
 
             _dLock.Dispose()
             _ret = True

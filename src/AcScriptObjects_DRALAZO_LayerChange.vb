@@ -130,6 +130,7 @@ Public Class AcScriptObjects_DRALAZO_LayerChange
             End If
 
             _trans.Commit()
+            _trans.Dispose()
 
             _dLock.Dispose()
             _ret = True

@@ -168,9 +168,9 @@ Public Class AcScriptObjects_DRALAZO_LinetypeLoad
             Next
             For Each Linetype As String In LineTypesList
                 Dim strLine As String
-                ' The greedy match runs up to the last comma. "*DASHED,Dashed __" gives "DASHED",
-                ' but "*X,a,b" gives "X,a".
-                strLine = Regex.Match(Linetype, "^\*(?<Name>.*),").Groups("Name").Value
+                ' The name runs up to the first comma. "*DASHED,Dashed __" gives "DASHED", and
+                ' "*X,a,b" gives "X".
+                strLine = Regex.Match(Linetype, "^\*(?<Name>[^,]*),").Groups("Name").Value
                 LoadLinetype(LineTypeFile, strLine)
             Next
         End Using

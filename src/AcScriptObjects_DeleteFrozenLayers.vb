@@ -84,16 +84,20 @@
                     'Inside Blocks acitvate to delete elements. Keine Ahnung warum.
                     For Each objectId As Teigha.DatabaseServices.ObjectId In BTRec
                         Dim enTmp As Teigha.DatabaseServices.Entity =
-                        ta.GetObject(objectId, Teigha.DatabaseServices.OpenMode.ForWrite)
+                        ta.GetObject(objectId, Teigha.DatabaseServices.OpenMode.ForRead)
                         If TypeOf (enTmp) Is Teigha.DatabaseServices.BlockReference Then
                             Dim bRef As Teigha.DatabaseServices.BlockReference = DirectCast(enTmp, Teigha.DatabaseServices.BlockReference)
                             CleanLayersByBlk(AcadDoc, ta, bRef, layerRecord.Name)
                         End If
                     Next
 
-                    ' An exception here reaches the outer Catch and rolls back everything erased
-                    ' so far, for all layers.
-                    layerRecord.Erase()
+                    ' A layer that cannot be erased (layer 0, the current layer) is reported and
+                    ' stays; the other layers are still erased.
+                    Try
+                        layerRecord.Erase()
+                    Catch ex As Exception
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.ShowAll, False, Nothing)
+                    End Try
                 End If
             Next
 
@@ -117,27 +121,30 @@
             ' or off.
             If layername = "0" Then Exit Sub
             For Each entityId As Teigha.DatabaseServices.ObjectId In btr
-                Dim entity As Teigha.DatabaseServices.Entity = ta.GetObject(entityId, Teigha.DatabaseServices.OpenMode.ForWrite)
-                ' Compared case-insensitively. Any exception ends the scan of this record without
-                ' a message, leaving later entities on the layer.
+                Dim entity As Teigha.DatabaseServices.Entity = ta.GetObject(entityId, Teigha.DatabaseServices.OpenMode.ForRead)
+                ' Compared case-insensitively. Only matching entities are opened for write, so one
+                ' on another (locked) layer does not end the scan; an exception is reported.
                 If entity.Layer.ToLower = layername.ToLower Then
+                    entity.UpgradeOpen()
                     entity.Erase()
                 End If
             Next
         Catch ex As Exception
-
+            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.ShowAll, False, Nothing)
         End Try
     End Sub
     Private Sub CleanLayersByBlk(acaddoc As Bricscad.ApplicationServices.Document, ta As Teigha.DatabaseServices.Transaction, blk As Teigha.DatabaseServices.BlockReference, layername As String)
         Try
             If layername = "0" Then Exit Sub
             For Each attId As Teigha.DatabaseServices.ObjectId In blk.AttributeCollection
-                Dim entity As Teigha.DatabaseServices.Entity = ta.GetObject(attId, Teigha.DatabaseServices.OpenMode.ForWrite)
+                Dim entity As Teigha.DatabaseServices.Entity = ta.GetObject(attId, Teigha.DatabaseServices.OpenMode.ForRead)
                 If entity.Layer.ToLower = layername.ToLower Then
+                    entity.UpgradeOpen()
                     entity.Erase()
                 End If
             Next
         Catch ex As Exception
+            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.ShowAll, False, Nothing)
         End Try
     End Sub
 End Class

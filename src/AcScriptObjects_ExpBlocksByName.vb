@@ -66,7 +66,7 @@
 
 
             For Each entityId As Teigha.DatabaseServices.ObjectId In BTRec
-                Dim entityToEx As Teigha.DatabaseServices.Entity = ta.GetObject(entityId, Teigha.DatabaseServices.OpenMode.ForWrite)
+                Dim entityToEx As Teigha.DatabaseServices.Entity = ta.GetObject(entityId, Teigha.DatabaseServices.OpenMode.ForRead)
                 If TypeOf (entityToEx) Is Teigha.DatabaseServices.BlockReference Then
                     Dim blockReference As Teigha.DatabaseServices.BlockReference = DirectCast(entityToEx, Teigha.DatabaseServices.BlockReference)
                     Debug.Print(blockReference.Name)
@@ -74,6 +74,9 @@
                     ' wildcards, so "tür*" matches "TÜR_01". A filter left as Nothing throws here
                     ' and rolls back the run.
                     If blockReference.Name.ToLower Like pBlkNameFilter.ToLower Then
+                        ' Only a matching reference is opened for write, so entities on locked
+                        ' layers elsewhere do not stop the run.
+                        blockReference.UpgradeOpen()
                         ' A DestLayer of Nothing compares equal to String.Empty in VB, so it takes
                         ' the same path as an empty name.
                         If DestLayer <> String.Empty Then

@@ -61,13 +61,14 @@
             ' Only objects directly owned by model space are checked; references in paper space or
             ' inside block definitions are left alone.
             For Each entityId As Teigha.DatabaseServices.ObjectId In BTRec
-                Dim entityToEx As Teigha.DatabaseServices.Entity = ta.GetObject(entityId, Teigha.DatabaseServices.OpenMode.ForWrite)
+                Dim entityToEx As Teigha.DatabaseServices.Entity = ta.GetObject(entityId, Teigha.DatabaseServices.OpenMode.ForRead)
                 If TypeOf (entityToEx) Is Teigha.DatabaseServices.BlockReference Then
                     Dim blockReference As Teigha.DatabaseServices.BlockReference = DirectCast(entityToEx, Teigha.DatabaseServices.BlockReference)
                     Debug.Print(blockReference.Name)
                     ' A dynamic block reference whose properties were changed points to an
                     ' anonymous record, so its Name contains "*" and it is exploded too.
                     If blockReference.Name.Contains("*") Then
+                        blockReference.UpgradeOpen()
                         blockReference.ExplodeToOwnerSpace()
                         blockReference.Erase()
                     End If

@@ -184,9 +184,9 @@ Imports CBoxToolsCAD.CBoxConstants
             Return Me.pDestBlkScale.ToString
         End Get
         Set(ByVal value As String)
-            ' Val reads only a period as the decimal point and stops at the first character it
-            ' cannot read. "0.5" gives 0.5, "0,5" gives 0, and plain text gives 0.
-            Me.pDestBlkScale = Val(value)
+            ' A decimal comma is read as a period, since Val reads only a period and stops at the
+            ' first character it cannot read. "0.5" and "0,5" give 0.5, and plain text gives 0.
+            Me.pDestBlkScale = Val(Replace(value, ",", "."))
         End Set
     End Property
 
@@ -391,6 +391,7 @@ End Class
             ' Only values were read, and they are kept in local variables. The transaction and
             ' the lock end here, before any command is sent.
             acTransaction.Commit()
+            acTransaction.Dispose()
             acDocLock.Dispose()
 
             ' Reset view to top and perform single rotations
@@ -422,8 +423,11 @@ End Class
             Return True
 
         Catch ex As System.Exception
-            acTransaction.Dispose()
+            TORTERIOMessaging.MessageAdd2("Error", ex)
+            If Not acTransaction Is Nothing Then acTransaction.Dispose()
             If Not acDocLock Is Nothing Then acDocLock.Dispose()
+            ' The layers that LayerStat_Save thawed or switched on are set back.
+            LayerStat_Restore(AcadDoc)
         End Try
 
 
@@ -463,9 +467,11 @@ End Class
             Next
 
             acTransaction.Commit()
+            acTransaction.Dispose()
             acDocLock.Dispose()
 
         Catch ex As System.Exception
+            TORTERIOMessaging.MessageAdd2("Error", ex)
             acTransaction.Dispose()
             If Not acDocLock Is Nothing Then acDocLock.Dispose()
         End Try
@@ -494,9 +500,11 @@ End Class
             Next
 
             acTransaction.Commit()
+            acTransaction.Dispose()
             acDocLock.Dispose()
 
         Catch ex As System.Exception
+            TORTERIOMessaging.MessageAdd2("Error", ex)
             acTransaction.Dispose()
             If Not acDocLock Is Nothing Then acDocLock.Dispose()
         End Try

@@ -161,14 +161,15 @@ Category("Function-Details")> _
 
             End If
 
-            If pdoPurge Then
-                ' Purge runs through the COM document while the transaction is still open.
-                CType(getAcadDocCOM(AcadDoc, False), BricscadApp.IAcadDocument).PurgeAll()
-            End If
-
             ' Everything is committed at once. An exception outside the per-file handler discards
             ' all inserts.
             ta.Commit()
+            ta.Dispose()
+
+            If pdoPurge Then
+                ' Purge runs through the COM document once the inserts are committed.
+                CType(getAcadDocCOM(AcadDoc, False), BricscadApp.IAcadDocument).PurgeAll()
+            End If
             dl.Dispose()
             Return True
         Catch ex As Exception

@@ -149,8 +149,9 @@ Public Class AcScriptObjects_TORTERIOText2Block
                     If dbcoll IsNot Nothing AndAlso dbcoll.Count > 0 Then
                         For Each ent As Entity In dbcoll
                             ' The selection may hold other entity types, and only block
-                            ' references are processed.
-                            If TypeOf ent Is BlockReference Then
+                            ' references are processed; a BlockName, when set, must match (Like,
+                            ' case ignored).
+                            If TypeOf ent Is BlockReference AndAlso (pBlockName = "" OrElse DirectCast(ent, BlockReference).Name.ToLower Like pBlockName.ToLower) Then
                                 Dim br As BlockReference = ent
                                 ' Starting at Double.MaxValue lets the first text within range
                                 ' become the candidate.
@@ -163,9 +164,10 @@ Public Class AcScriptObjects_TORTERIOText2Block
                                     If TypeOf t Is DBText Then
                                         Dim dt As DBText = t
                                         ' Distance is measured in the plane from the text's
-                                        ' alignment point to the block's insertion point, so
-                                        ' differences in elevation are ignored.
-                                        Dim tPos As Point3d = dt.AlignmentPoint
+                                        ' alignment point (its position for left-aligned text,
+                                        ' whose alignment point is not set) to the block's
+                                        ' insertion point, so differences in elevation are ignored.
+                                        Dim tPos As Point3d = If(dt.HorizontalMode = TextHorizontalMode.TextLeft, dt.Position, dt.AlignmentPoint)
                                         Dim dx As Double = mmath.GetDist2d(tPos, br.Position)
                                         ' Both tests are strict. A text exactly MaxDist away
                                         ' is rejected, and on equal distances the text found

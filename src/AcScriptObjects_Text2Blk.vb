@@ -280,10 +280,12 @@ Category("Function-Details")> _
             ' This is the only commit. Any exception disposes the transaction and discards every
             ' block inserted.
             ta.Commit()
+            ta.Dispose()
             dl.Dispose()
             Return True
 
         Catch ex As Exception
+            TORTERIOMessaging.MessageAdd2("Error", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
             ta.Dispose()
             If Not dl Is Nothing Then
                 dl.Dispose()

@@ -87,9 +87,8 @@ Public Class AcScriptObjects_BlockBaseMoveBIG
                     Dim strNummer2 = TORTERIOAcTools.BlockRefGetAttValue(tx, Rblk.AttributeCollection, "NUMMER")
                     If strNummer = strNummer2 Then
                         blFound = True
-                        ' Only the insertion point changes, so the block's attributes move
-                        ' with it as part of the block reference.
-                        blk.Position = Rblk.Position
+                        ' The block is displaced as a whole, so its attributes move with it.
+                        blk.TransformBy(Matrix3d.Displacement(Rblk.Position - blk.Position))
                         Exit For
                     End If
                 Next
@@ -361,7 +360,8 @@ Public Class AcScriptObjects_IDGenBigGesch
         ' cached, so a missing code is queried again and shows the message each time.
         Static uebersetzung As New System.Collections.Specialized.StringDictionary
         If uebersetzung.ContainsKey(gesch) Then Return uebersetzung.Item(gesch)
-        Dim Ole As New WeldezaOleDb("Provider=SQLOLEDB;Data Source=sqlhost.example\rkvview;Initial Catalog=BIG_DEMO_CAD;User Id=sa;Password=<password>;")
+        ' The connection string, with its login, is kept in this DLL's configuration, not in the code.
+        Dim Ole As New WeldezaOleDb(WeldezaOleDb.ConfiguredConnectionString("BIG_DEMO_CAD"))
         ' Single quotes are doubled so that a code containing an apostrophe stays one SQL
         ' string literal.
         Dim Tab As DataTable = Ole.RunQuery("Select Ebene from BIGCAFM_FM_GESCHOSS_CODES WHERE CODE='" & gesch.Replace("'", "''") & "'")

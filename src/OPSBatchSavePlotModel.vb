@@ -208,9 +208,9 @@ Public Overrides Function executeFunction(AcadDoc As Bricscad.ApplicationService
         For Each mBlk As BlockReference In BlocksToAdd
 
             Dim idnewBlk As ObjectId
-            ' The copy sits at the source X and Y with Z 0 and the same scale factors.
-            ' Rotation is passed as 0 and set from the source just below.
-            idnewBlk = BlockRefInsert(AcadTrans, AcadDoc, Nothing, mBlk.Name, New Point3d(mBlk.Position.X, mBlk.Position.Y, 0), mBlk.LayerId, mBlk.ScaleFactors, 0, True, TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
+            ' The copy sits at the source X and Y with Z 0 and the same scale factors and
+            ' rotation, so its attributes are placed by the rotated block.
+            idnewBlk = BlockRefInsert(AcadTrans, AcadDoc, Nothing, mBlk.Name, New Point3d(mBlk.Position.X, mBlk.Position.Y, 0), mBlk.LayerId, mBlk.ScaleFactors, mBlk.Rotation, True, TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
             ' If the insert fails, the original block stays on its layer and is neither moved
             ' nor erased.
             If idnewBlk.IsValid Then
@@ -453,13 +453,13 @@ Public Class AcScriptObjects_XRefStapel
         Dim Lock As DocumentLock
         Lock=Nothing
         Dim LayoutName As String = ""
+        Dim ccDoc As BricscadApp.AcadDocument = Nothing
         Try
 
-            Dim ccDoc As BricscadApp.AcadDocument
             ccDoc = getAcadDocCOM(AcadDoc, False)
             Lock = AcadDoc.LockDocument()
-            ' File dialogs are turned off while references are attached. The later command
-            ' sets FILEDIA to 1.
+            ' File dialogs are turned off while references are attached. The later command,
+            ' or the error handler, sets FILEDIA to 1.
             ccDoc.SendCommand("filedia" & vbCr & "0" & vbCr)
 
             Dim count As Integer = 0
@@ -492,6 +492,9 @@ Public Class AcScriptObjects_XRefStapel
 
         Catch
 
+            If ccDoc IsNot Nothing Then
+                ccDoc.SendCommand("filedia" & vbCr & "1" & vbCr)
+            End If
             If Lock IsNot Nothing Then
                 Lock.Dispose
             End If
@@ -623,7 +626,13 @@ Public Class AcScriptObjects_XRefStapel
         ' A database with no default content and not tied to a document, filled only from the
         ' file.
         tmpDB = New Database(False, True)
-        tmpDB.ReadDwgFile(filename, IO.FileShare.None, True, "")
+        Try
+            tmpDB.ReadDwgFile(filename, IO.FileShare.None, True, "")
+        Catch
+            ' An unreadable file still throws to the caller, once the database is released.
+            tmpDB.Dispose
+            Throw
+        End Try
 
         Dim AcadTrans As Transaction
         AcadTrans=Nothing
@@ -662,6 +671,9 @@ Public Class AcScriptObjects_XRefStapel
             tmpDB=Nothing
             Return xExtents
         Catch ex As Exception
+            If AcadTrans IsNot Nothing Then
+                AcadTrans.Dispose
+            End If
             tmpDB.CloseInput(True)
 
             tmpDB.Dispose

@@ -11,6 +11,14 @@ Public Class WeldezaOleDb
         pConnectionString = ConnectionString
     End Sub
 
+    ''' <summary>
+    ''' The connection string of that name in this DLL's own configuration (TORTERIOCBox.dll.config
+    ''' beside the DLL, made from src/app.config).
+    ''' </summary>
+    Public Shared Function ConfiguredConnectionString(ByVal Name As String) As String
+        Return Configuration.ConfigurationManager.OpenExeConfiguration(GetType(WeldezaOleDb).Assembly.Location).ConnectionStrings.ConnectionStrings(Name).ConnectionString
+    End Function
+
     ''' <summary>Fills a DataTable with the rows of the query.</summary>
     Public Function RunQuery(ByVal Sql As String) As DataTable
         Dim Tab As New DataTable

@@ -180,12 +180,13 @@ Module mmath
             Dim OuterAngleHg As Double = AngleFromXAxis(OuterPoly(IndxOut), OuterPoly(CountUp(IndxOut, OuterPoly.Count)))
             Dim InnerAngleLw As Double = AngleFromXAxis(InnerPoly(IndxInn), InnerPoly(CountDown(IndxInn, InnerPoly.Count)))
             Dim InnerAngleHg As Double = AngleFromXAxis(InnerPoly(IndxInn), InnerPoly(CountUp(IndxInn, InnerPoly.Count)))
+            ' Each difference is taken the short way round the 0/2π seam, so it lies in [0, π].
             'gleichnamig
-            Dim d1 As Double = Abs(OuterAngleLw - InnerAngleLw)
-            Dim d2 As Double = Abs(OuterAngleHg - InnerAngleHg)
+            Dim d1 As Double = PI - Abs(PI - Abs(OuterAngleLw - InnerAngleLw))
+            Dim d2 As Double = PI - Abs(PI - Abs(OuterAngleHg - InnerAngleHg))
             'entgegen
-            Dim d3 As Double = Abs(OuterAngleLw - InnerAngleHg)
-            Dim d4 As Double = Abs(OuterAngleHg - InnerAngleLw)
+            Dim d3 As Double = PI - Abs(PI - Abs(OuterAngleLw - InnerAngleHg))
+            Dim d4 As Double = PI - Abs(PI - Abs(OuterAngleHg - InnerAngleLw))
             ' Reversing makes the hole run opposite to the outer outline. IndxInn is remapped to
             ' the same point, so index 1 of 5 becomes 3.
             If d1 + d2 < d3 + d4 Then

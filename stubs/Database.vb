@@ -103,6 +103,10 @@ Namespace Teigha.DatabaseServices
         End Property
         Public Sub CreateExtensionDictionary()
         End Sub
+        ''' <summary>Opening for write: an entity on a locked layer refuses, as in the CAD system.</summary>
+        Public Sub UpgradeOpen()
+            If TypeOf Me Is Entity AndAlso DirectCast(Me, Entity).OnLockedLayer Then Throw New Runtime.Exception("eOnLockedLayer")
+        End Sub
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
 
@@ -175,6 +179,7 @@ Namespace Teigha.DatabaseServices
         Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
             If id.IsNull Then Throw New Runtime.Exception("eNullObjectId")
             If id.IsErased AndAlso Not openErased Then Throw New Runtime.Exception("eWasErased")
+            If mode = OpenMode.ForWrite AndAlso Not forceOpenOnLockedLayer Then id.Target.UpgradeOpen()
             Return id.Target
         End Function
         ''' <summary>The object is already in the drawing once appended; nothing more is needed.</summary>

@@ -22,6 +22,7 @@ Namespace Teigha.DatabaseServices
                 lay.Color = Color.FromColorIndex(ColorMethod.ByAci, CShort(Attr(e, "color", "7")))
                 lay.LinetypeObjectId = db.pLinetypeTable(Attr(e, "linetype", "Continuous"))
                 lay.IsFrozen = CBool(Attr(e, "frozen", "false")) : lay.IsOff = CBool(Attr(e, "off", "false"))
+                lay.IsLocked = CBool(Attr(e, "locked", "false"))
             Next
             Dim ucs As XElement = root.Element("ucs")
             If ucs IsNot Nothing Then
@@ -104,7 +105,7 @@ Namespace Teigha.DatabaseServices
             Next
             For Each lay As LayerTableRecord In Records(Of LayerTableRecord)(db.pLayerTable)
                 root.Add(New XElement("layer", New XAttribute("name", lay.Name), New XAttribute("color", lay.Color.ColorIndex), New XAttribute("linetype", lay.LinetypeName),
-                                      New XAttribute("frozen", lay.IsFrozen), New XAttribute("off", lay.IsOff)))
+                                      New XAttribute("frozen", lay.IsFrozen), New XAttribute("off", lay.IsOff), New XAttribute("locked", lay.IsLocked)))
             Next
             For Each btr As BlockTableRecord In Records(Of BlockTableRecord)(db.pBlockTable)
                 Dim b As New XElement("block", New XAttribute("name", btr.Name), New XAttribute("origin", P(btr.Origin)))

@@ -42,6 +42,11 @@ Namespace Teigha.DatabaseServices
                 pLayer = DirectCast(value.Target, LayerTableRecord).Name
             End Set
         End Property
+        Friend ReadOnly Property OnLockedLayer As Boolean
+            Get
+                Return Not LayerId.IsNull AndAlso DirectCast(LayerId.Target, LayerTableRecord).IsLocked
+            End Get
+        End Property
         Public Property Color As Color = Color.FromColorIndex(ColorMethod.ByLayer, 256)
         Public Property Linetype As String = "ByLayer"
         Public ReadOnly Property GeometricExtents As Extents3d
@@ -265,17 +270,13 @@ Namespace Teigha.DatabaseServices
                 Return "INSERT"
             End Get
         End Property
-        ''' <summary>Setting it moves the attribute references along.</summary>
+        ''' <summary>Setting it leaves the attribute references where they are, as in the CAD system; TransformBy moves them.</summary>
         Public Property Position As Point3d
             Get
                 Return pPosition
             End Get
             Set(value As Point3d)
-                Dim shift As Matrix3d = Matrix3d.Displacement(value - pPosition)
                 pPosition = value
-                For Each id As ObjectId In AttIds
-                    DirectCast(id.Target, Entity).TransformBy(shift)
-                Next
             End Set
         End Property
         Public ReadOnly Property BlockTableRecord As ObjectId

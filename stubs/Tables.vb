@@ -70,6 +70,18 @@ Namespace Teigha.DatabaseServices
                 Return PathName <> ""
             End Get
         End Property
+        ''' <summary>Model space or a paper space.</summary>
+        Public ReadOnly Property IsLayout As Boolean
+            Get
+                Return Name.StartsWith(ModelSpace, StringComparison.OrdinalIgnoreCase) OrElse Name.StartsWith(PaperSpace, StringComparison.OrdinalIgnoreCase)
+            End Get
+        End Property
+        ''' <summary>A block whose name starts with "*", such as *U12; the spaces are not.</summary>
+        Public ReadOnly Property IsAnonymous As Boolean
+            Get
+                Return Name.StartsWith("*") AndAlso Not IsLayout
+            End Get
+        End Property
         Public Function AppendEntity(ent As Entity) As ObjectId
             pDatabase.AddObject(ent, ObjectId)
             Entities.Add(ent.ObjectId)
@@ -89,6 +101,7 @@ Namespace Teigha.DatabaseServices
         Public Property LinetypeObjectId As ObjectId
         Public Property IsFrozen As Boolean
         Public Property IsOff As Boolean
+        Public Property IsLocked As Boolean
         Public Property LineWeight As Integer = -3
         ''' <summary>The linetype's name, or Continuous when none is set.</summary>
         Friend ReadOnly Property LinetypeName As String

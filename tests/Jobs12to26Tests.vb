@@ -48,6 +48,9 @@ Public Class Jobs12to26Tests
         Assert.Equal("ARTREINF-B-----B-F--", br.Layer)
         Assert.Equal(file, Att(br, "ZUSATZINFORMATION_1"))
         Assert.Equal("", Att(br, "RAUMNR"))
+        ' A scale typed with a decimal comma.
+        Assert.True(Run(file, "AcScriptObjects_BlkByPoly", "Destblockname=" & zb, "DestblockSkale=0,5"))
+        Assert.Equal(0.5, Refs(file)(1).ScaleFactors.X)
     End Sub
 
     <Fact>
@@ -149,11 +152,12 @@ Public Class Jobs12to26Tests
 
     <Fact>
     Public Sub J20_BlockBaseMoveBigMovesTheRoomBlockOntoTheRoomNumberWithTheSameNummer()
-        Dim file As String = Write("move.dwg", "<block name='*Model_Space'>" & Ins("BodenBIG4_mod", "B_126A", "0,0", "NUMMER=012345") &
+        Dim file As String = Write("move.dwg", "<block name='*Model_Space'>" & Ins("BodenBIG4_mod", "B_126A", "0,0", "NUMMER=012345@1,1") &
             Ins("BIG-Raumnr", "B_126A", "10,5", "NUMMER=012345") & Ins("BodenBIG4_mod", "B_126A", "3,3", "NUMMER=999999") & "</block>")
         Assert.True(Run(file, "AcScriptObjects_BlockBaseMoveBIG"))
         Dim brs As List(Of BlockReference) = Refs(file)
         Near(New Point3d(10, 5, 0), brs(0).Position)
+        Near(New Point3d(11, 6, 0), Atts(brs(0))("NUMMER").Position)
         Near(New Point3d(10, 5, 0), brs(1).Position)
         Near(New Point3d(3, 3, 0), brs(2).Position)
     End Sub
@@ -200,7 +204,7 @@ Public Class Jobs12to26Tests
     Public Sub J25_FlattenSegmentsTheArcIntoTheXYPlaneAndCopiesTheBlockAtZeroZ()
         Dim file As String = Write("flat.dwg", "<block name='RB'><attdef tag='RAUM_ID'/><attdef tag='NAME' position='0,1'/></block>
             <block name='*Model_Space'><polyline layer='B_HB_RA_NGFL_G' elevation='5'><vertex at='0,0' bulge='1'/><vertex at='10,0'/><vertex at='10,5'/></polyline>" &
-            Ins("RB", "B_HB_RA_EINF_B", "3,4,7", "RAUM_ID=R1@3,4,7", "NAME=Flur@3,5,7") & "</block>")
+            "<insert block='RB' layer='B_HB_RA_EINF_B' position='3,4,7' rotation='90'>" & Attribs("RAUM_ID=R1@3,4,7", "NAME=Flur@3,5,7") & "</insert></block>")
         Assert.True(Run(file, "AcScriptObjects_CAFMDIV_TORTERIOFlatten_TORTERIO"))
         Dim ents As List(Of Entity) = Entities(Read(file))
         Dim pl As Polyline = ents.OfType(Of Polyline).Single()
@@ -212,6 +216,7 @@ Public Class Jobs12to26Tests
         Dim copy As BlockReference = ents.OfType(Of BlockReference).Single(Function(b) b.Layer = "B_HB_RA_EINF_B")
         Near(New Point3d(3, 4, 0), copy.Position)
         Assert.Equal({"R1", "Flur"}, {Att(copy, "RAUM_ID"), Att(copy, "NAME")})
+        Near(New Point3d(2, 4, 0), Atts(copy)("NAME").Position)
         Near(New Point3d(3, 4, 7), ents.OfType(Of BlockReference).Single(Function(b) b.Layer = "B_HB_RA_EINF_B_ORI").Position)
     End Sub
 
@@ -231,6 +236,9 @@ Public Class Jobs12to26Tests
         file = Write("stapel.dwg", "")
         Assert.True(Run(file, "AcScriptObjects_XRefStapel", "SearchPath=" & dir, "SearchFilter=a*"))
         Assert.Equal("a", Refs(file).Single().Name)
+        ' Without a search path the run fails and file dialogs are switched on again.
+        Assert.False(Run(file, "AcScriptObjects_XRefStapel", "SearchPath=" & Path.Combine(dir, "fehlt")))
+        Assert.Equal("filedia" & vbCr & "1" & vbCr, Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.CommandLog.Last())
     End Sub
 
     <Fact>

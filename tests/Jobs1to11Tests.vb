@@ -17,6 +17,10 @@ Public Class Jobs1to11Tests
         Assert.Equal({"*Model_Space", "*Paper_Space", "Tuer", "Fenster"}, BlockNames(file))
         Assert.True(Run(file, "AcScriptObjects_AddFileName2Blk", "BlkNameFilter=t*"))
         Assert.Equal({"*Model_Space", "*Paper_Space", "EG_Plan_Tuer", "Fenster"}, BlockNames(file))
+        ' A plain wildcard renames every block but the spaces and anonymous blocks.
+        file = Write("EG_Plan.dwg", "<block name='Tuer'/><block name='*U12'/>")
+        Assert.True(Run(file, "AcScriptObjects_AddFileName2Blk", "BlkNameFilter=*"))
+        Assert.Equal({"*Model_Space", "*Paper_Space", "EG_Plan_Tuer", "*U12"}, BlockNames(file))
     End Sub
 
     <Fact>
@@ -71,6 +75,12 @@ Public Class Jobs1to11Tests
                <polyline layer='BRANDABSCHNITTE_2014'><vertex at='5,5'/><vertex at='5,0'/></polyline></block>")
         Assert.True(Run(file, "AcScriptObjects_DRALAZO_CombinePolys"))
         Assert.Equal({"Polyline BRANDABSCHNITTE_2014 0,0 5,0 5,5", "Polyline BRANDABSCHNITTE_2014 5,5 10,5"}, Entities(Read(file)).Select(AddressOf Show))
+        ' A candidate appended at its start (start meets end) is not appended again at its end.
+        file = Write("combine.dwg", "<block name='*Model_Space'>
+               <polyline layer='BRANDABSCHNITTE_2014'><vertex at='0,0'/><vertex at='5,0'/></polyline>
+               <polyline layer='BRANDABSCHNITTE_2014'><vertex at='5,0'/><vertex at='5,5'/></polyline></block>")
+        Assert.True(Run(file, "AcScriptObjects_DRALAZO_CombinePolys"))
+        Assert.Equal({"Polyline BRANDABSCHNITTE_2014 0,0 5,0 5,5"}, Entities(Read(file)).Select(AddressOf Show))
     End Sub
 
     <Fact>
@@ -137,35 +147,37 @@ Public Class Jobs1to11Tests
         Assert.Equal({"Line 0 0,0 3,0", "B K"}, Entities(db).Select(AddressOf Show))
         Assert.Equal({"C"}, Atts(Entities(db).OfType(Of BlockReference).Single()).Keys)
         Assert.Equal({"Line K 0,0 3,0"}, Entities(db, "B").Select(AddressOf Show))
-        ' Layer 0 cannot be erased: with it off, the run fails and every layer's erasure is undone.
-        file = Write("frozen.dwg", "<layer name='0' off='true'/><layer name='F' frozen='true'/>
-             <block name='*Model_Space'><line start='0,0' end='3,0'/><line layer='F' start='0,0' end='1,0'/></block>")
-        Dim before As String = Resaved(file)
-        Assert.False(Run(file, "AcScriptObjects_DeleteFrozenLayers"))
-        Assert.Equal(before, IO.File.ReadAllText(file))
+        ' Layer 0 off, which cannot be erased, keeps its line and stays; a line on a locked layer is left alone.
+        file = Write("frozen.dwg", "<layer name='0' off='true'/><layer name='F' frozen='true'/><layer name='L' locked='true'/>
+             <block name='*Model_Space'><line layer='L' start='0,0' end='2,0'/><line start='0,0' end='3,0'/><line layer='F' start='0,0' end='1,0'/></block>")
+        Assert.True(Run(file, "AcScriptObjects_DeleteFrozenLayers"))
+        db = Read(file)
+        Assert.Equal({"0", "L"}, Names(db, db.LayerTableId))
+        Assert.Equal({"Line L 0,0 2,0", "Line 0 0,0 3,0"}, Entities(db).Select(AddressOf Show))
     End Sub
 
     <Fact>
     Public Sub J10_ExpBlocksByNameExplodesMatchingReferencesOntoDestLayerOrTheirOwnLayers()
         Dim body As String = "<block name='TÜR_01'><line layer='A' start='0,0' end='1,0'/><text layer='B' string='t' position='1,1'/></block>
              <block name='FENSTER'><line layer='A' start='0,0' end='2,0'/></block>
-             <block name='*Model_Space'><insert block='TÜR_01' position='10,5' rotation='90' scale='2,2,2'/><insert block='FENSTER'/></block>"
+             <layer name='L' locked='true'/><block name='*Model_Space'><insert block='TÜR_01' position='10,5' rotation='90' scale='2,2,2'/><insert block='FENSTER'/>
+             <line layer='L' start='0,0' end='9,0'/></block>"
         Dim file As String = Write("exp.dwg", body)
         Assert.True(Run(file, "AcScriptObjects_ExpBlocksByName", "BlkNameFilter=tür*", "DestLayer=X"))
-        Assert.Equal({"FENSTER 0", "Line X 10,5 10,7", "Text X 8,7 t"}, Entities(Read(file)).Select(AddressOf Show))
+        Assert.Equal({"FENSTER 0", "Line L 0,0 9,0", "Line X 10,5 10,7", "Text X 8,7 t"}, Entities(Read(file)).Select(AddressOf Show))
 
         file = Write("exp.dwg", body)
         Assert.True(Run(file, "AcScriptObjects_ExpBlocksByName", "BlkNameFilter=tür*"))
-        Assert.Equal({"FENSTER 0", "Line A 10,5 10,7", "Text B 8,7 t"}, Entities(Read(file)).Select(AddressOf Show))
+        Assert.Equal({"FENSTER 0", "Line L 0,0 9,0", "Line A 10,5 10,7", "Text B 8,7 t"}, Entities(Read(file)).Select(AddressOf Show))
     End Sub
 
     <Fact>
     Public Sub J11_ExpUnnamedBlocksExplodesOnlyReferencesToAnonymousBlocks()
         Dim file As String = Write("unnamed.dwg", "<block name='*U12'><line layer='A' start='0,0' end='1,0'/></block>
              <block name='NAMED'><line start='0,0' end='3,0'/></block>
-             <block name='*Model_Space'><insert block='*U12' position='5,5'/><insert block='NAMED'/></block>")
+             <layer name='L' locked='true'/><block name='*Model_Space'><line layer='L' start='0,0' end='9,0'/><insert block='*U12' position='5,5'/><insert block='NAMED'/></block>")
         Assert.True(Run(file, "AcScriptObjects_ExpUnnamedBlocks"))
-        Assert.Equal({"NAMED 0", "Line A 5,5 6,5"}, Entities(Read(file)).Select(AddressOf Show))
+        Assert.Equal({"Line L 0,0 9,0", "NAMED 0", "Line A 5,5 6,5"}, Entities(Read(file)).Select(AddressOf Show))
     End Sub
 
     <Fact>
