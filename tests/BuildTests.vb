@@ -2,11 +2,11 @@ Imports System.Globalization
 Imports System.Threading
 Imports Teigha.DatabaseServices
 
-''' <summary>J0, the host's list of functions with their descriptions, and J5, the first function run through the example.</summary>
+''' <summary>The host's list of functions with their descriptions, and a first function run through the example.</summary>
 Public Class BuildTests
 
     <Fact>
-    Public Sub J0_ListShowsEveryFunctionWithItsGroupInTheUsersLanguage()
+    Public Sub ListShowsEveryFunctionWithItsGroupInTheUsersLanguage()
         Dim before As CultureInfo = Thread.CurrentThread.CurrentUICulture
         Try
             Thread.CurrentThread.CurrentUICulture = New CultureInfo("de-DE")
@@ -25,7 +25,7 @@ Public Class BuildTests
     End Sub
 
     <Fact>
-    Public Sub J5_KilldoublePolyErasesTheRepeatedSegmentInEitherDirection()
+    Public Sub KilldoublePolyErasesTheRepeatedSegmentInEitherDirection()
         Dim file As String = Write("kill.dwg",
             "<block name='*Model_Space'>
                <polyline layer='BRANDABSCHNITTE_2014'><vertex at='0,0'/><vertex at='5,0'/></polyline>

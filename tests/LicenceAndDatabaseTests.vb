@@ -4,11 +4,11 @@ Imports System.Globalization
 Imports System.Threading
 Imports Teigha.DatabaseServices
 
-''' <summary>J16, refused by the licence server's stand-in, and J22, whose floor codes come from PostgreSQL.</summary>
+''' <summary>TORTERIOText2Block, refused by the licence server's stand-in, and IDGenBigGesch, whose floor codes come from PostgreSQL.</summary>
 Public Class LicenceAndDatabaseTests
 
     <Fact>
-    Public Sub J16_Text2BlockWithoutActivationSaysSoAndChangesNothing()
+    Public Sub Text2BlockWithoutActivationSaysSoAndChangesNothing()
         Dim before As CultureInfo = Thread.CurrentThread.CurrentUICulture
         Try
             For Each culture As String In {"en-US", "de-DE"}
@@ -28,7 +28,7 @@ Public Class LicenceAndDatabaseTests
     End Sub
 
     <Fact>
-    Public Sub J22_IDGenBigGeschTranslatesTheFloorCodeThroughTheDatabase()
+    Public Sub IDGenBigGeschTranslatesTheFloorCodeThroughTheDatabase()
         Dim setting As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("WeldezaOleDb")
         Using con As DbConnection = DbProviderFactories.GetFactory(setting.ProviderName).CreateConnection()
             con.ConnectionString = setting.ConnectionString

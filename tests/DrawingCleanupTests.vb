@@ -5,13 +5,14 @@ Imports Teigha.Geometry
 Imports TORTERIO.TORTERIOAcadConn
 
 ''' <summary>
-''' J1-J11 through the example, each on a hand-written drawing; then the rules they rest on: the
-''' selection filter, attribute lookup without case, and rollback when a function fails midway.
+''' The functions that rename, rewrite, join, change, erase and explode what a drawing holds, through
+''' the example, each on a hand-written drawing; then the rules they rest on: the selection filter,
+''' attribute lookup without case, and rollback when a function fails midway.
 ''' </summary>
-Public Class Jobs1to11Tests
+Public Class DrawingCleanupTests
 
     <Fact>
-    Public Sub J1_AddFileName2BlkPrefixesMatchingBlockNamesWithTheFileName()
+    Public Sub AddFileName2BlkPrefixesMatchingBlockNamesWithTheFileName()
         Dim file As String = Write("EG_Plan.dwg", "<block name='Tuer'/><block name='Fenster'/>")
         Assert.False(Run(file, "AcScriptObjects_AddFileName2Blk"))
         Assert.Equal({"*Model_Space", "*Paper_Space", "Tuer", "Fenster"}, BlockNames(file))
@@ -24,7 +25,7 @@ Public Class Jobs1to11Tests
     End Sub
 
     <Fact>
-    Public Sub J2_CALREVEX_HIDChangeRewritesTheIdsOfTheListedDrawingsAndLogsTheRun()
+    Public Sub CALREVEX_HIDChangeRewritesTheIdsOfTheListedDrawingsAndLogsTheRun()
         Dim dir As String = NewFolder()
         Dim refs As String = "<insert block='GERAET'><attrib tag='HID' string='{0}'/></insert><insert block='{1}'><attrib tag='HID' string='{0}'/></insert>"
         Dim a As String = Write(Path.Combine(dir, "a.dwg"), "<block name='*Model_Space'>" & String.Format(refs, "A1", "SONST") & "</block>")
@@ -51,7 +52,7 @@ Public Class Jobs1to11Tests
     Private Const BlockWithLine As String = "<block name='BA'><text string='x'/><line start='0,0' end='1,0'/><line start='0,0' end='4,0'/></block>"
 
     <Fact>
-    Public Sub J3_Blk2PolylineTurnsEachReferenceIntoAWidePolylineAlongTheBlocksThirdEntity()
+    Public Sub Blk2PolylineTurnsEachReferenceIntoAWidePolylineAlongTheBlocksThirdEntity()
         Dim file As String = Write("blk2poly.dwg", BlockWithLine & "<block name='*Model_Space'>
                <insert block='BA' layer='BRANDABSCHNITTE' position='10,0' rotation='90'/>
                <insert block='BA' layer='BRANDABSCHNITTE' position='0,20' scale='2,2,2'/></block>")
@@ -62,7 +63,7 @@ Public Class Jobs1to11Tests
     End Sub
 
     <Fact>
-    Public Sub J4_CombinePolysJoinsPolylinesThatShareAnEndPoint()
+    Public Sub CombinePolysJoinsPolylinesThatShareAnEndPoint()
         Dim file As String = Write("combine.dwg", "<block name='*Model_Space'>
                <polyline layer='BRANDABSCHNITTE_2014'><vertex at='0,0'/><vertex at='5,0'/></polyline>
                <polyline layer='BRANDABSCHNITTE_2014'><vertex at='0,0'/><vertex at='0,3'/></polyline></block>")
@@ -84,7 +85,7 @@ Public Class Jobs1to11Tests
     End Sub
 
     <Fact>
-    Public Sub J6_LayerChangeSetsColourAndLinetypeAndTheEntitiesByLayer_UnknownLinetypeChangesNothing()
+    Public Sub LayerChangeSetsColourAndLinetypeAndTheEntitiesByLayer_UnknownLinetypeChangesNothing()
         Dim file As String = Write("layer.dwg", "<linetype name='DASHED' pattern='A,.5,-.25'/>
              <layer name='Brandschnitte BRS Plan' color='1' linetype='DASHED'/>
              <block name='*Model_Space'>
@@ -104,7 +105,7 @@ Public Class Jobs1to11Tests
     End Sub
 
     <Fact>
-    Public Sub J7_LinetypeLoadAddsNewLinetypesAndReloadsExistingOnesByCommand()
+    Public Sub LinetypeLoadAddsNewLinetypesAndReloadsExistingOnesByCommand()
         Dim lin As String = Path.Combine(NewFolder(), "test.lin")
         IO.File.WriteAllText(lin, ";; two linetypes" & vbCrLf & "*DASHED,Dashed __ __" & vbCrLf & "A,.5,-.25" & vbCrLf & "*HIDDEN,Hidden _ _" & vbCrLf & "A,.25,-.125" & vbCrLf)
         Dim file As String = Write("lin.dwg", "<linetype name='HIDDEN' description='old' pattern='A,1,-1'/>")
@@ -120,7 +121,7 @@ Public Class Jobs1to11Tests
     Private Const Door As String = "<insert block='AR_OT_TEXT_TUER' layer='AROTEINF-B-------5--' position='{0}'><attrib tag='{1}' string='alt'/></insert>"
 
     <Fact>
-    Public Sub J8_TuerZylWritesTheNearestCylinderIntoEachDoorAndLinksThem()
+    Public Sub TuerZylWritesTheNearestCylinderIntoEachDoorAndLinksThem()
         Dim file As String = Write("tuerzyl.dwg", "<block name='*Model_Space'>" &
             String.Format(Door, "0,0", "SCHLIESSANL_NR") & String.Format(Door, "10,0", "SCHLIESSANL_NR") & String.Format(Door, "20,0", "SCHLIESSANL_NR") &
             "<insert block='ZYL' layer='AROTEINF-B-------5--_ZYL' position='1,0'><attrib tag='ZYLINDERNUMMER' string='Z12'/></insert>
@@ -135,7 +136,7 @@ Public Class Jobs1to11Tests
     End Sub
 
     <Fact>
-    Public Sub J9_DeleteFrozenLayersErasesEverythingOnFrozenAndOffLayersAndTheLayers()
+    Public Sub DeleteFrozenLayersErasesEverythingOnFrozenAndOffLayersAndTheLayers()
         Dim file As String = Write("frozen.dwg", "<layer name='F' frozen='true'/><layer name='O' off='true'/>
              <block name='B'><line layer='F' start='0,0' end='1,0'/><line layer='O' start='0,0' end='2,0'/><line layer='K' start='0,0' end='3,0'/></block>
              <block name='*Model_Space'>
@@ -157,7 +158,7 @@ Public Class Jobs1to11Tests
     End Sub
 
     <Fact>
-    Public Sub J10_ExpBlocksByNameExplodesMatchingReferencesOntoDestLayerOrTheirOwnLayers()
+    Public Sub ExpBlocksByNameExplodesMatchingReferencesOntoDestLayerOrTheirOwnLayers()
         Dim body As String = "<block name='TÜR_01'><line layer='A' start='0,0' end='1,0'/><text layer='B' string='t' position='1,1'/></block>
              <block name='FENSTER'><line layer='A' start='0,0' end='2,0'/></block>
              <layer name='L' locked='true'/><block name='*Model_Space'><insert block='TÜR_01' position='10,5' rotation='90' scale='2,2,2'/><insert block='FENSTER'/>
@@ -172,7 +173,7 @@ Public Class Jobs1to11Tests
     End Sub
 
     <Fact>
-    Public Sub J11_ExpUnnamedBlocksExplodesOnlyReferencesToAnonymousBlocks()
+    Public Sub ExpUnnamedBlocksExplodesOnlyReferencesToAnonymousBlocks()
         Dim file As String = Write("unnamed.dwg", "<block name='*U12'><line layer='A' start='0,0' end='1,0'/></block>
              <block name='NAMED'><line start='0,0' end='3,0'/></block>
              <layer name='L' locked='true'/><block name='*Model_Space'><line layer='L' start='0,0' end='9,0'/><insert block='*U12' position='5,5'/><insert block='NAMED'/></block>")
@@ -202,7 +203,7 @@ Public Class Jobs1to11Tests
 
     <Fact>
     Public Sub AttributeLookup_IgnoresCase_AMissingTagReadsEmptyAndFindsNothing()
-        ' J8 through the example: mixed-case tags are read and written; a cylinder without a number gives its block name; a door without the tag is skipped.
+        ' TuerZyl through the example: mixed-case tags are read and written; a cylinder without a number gives its block name; a door without the tag is skipped.
         Dim file As String = Write("atts.dwg", "<block name='*Model_Space'>" &
             String.Format(Door, "0,0", "Schliessanl_Nr") & String.Format(Door, "10,0", "ANDERES") & String.Format(Door, "20,0", "SCHLIESSANL_NR") &
             "<insert block='ZYL' layer='AROTEINF-B-------5--_ZYL' position='1,0'><attrib tag='zylinderNummer' string='Z3'/></insert>
@@ -222,13 +223,13 @@ Public Class Jobs1to11Tests
 
     <Fact>
     Public Sub Rollback_AFunctionThatFailsMidwayLeavesTheSavedDrawingUnchanged()
-        ' J3: the first reference is turned into a polyline before the second one's block, whose third entity is a text, fails.
+        ' Blk2Polyline: the first reference is turned into a polyline before the second one's block, whose third entity is a text, fails.
         Dim file As String = Write("blk2poly.dwg", BlockWithLine & "<block name='BB'><line start='0,0' end='1,0'/><line start='0,0' end='2,0'/><text string='x'/></block>
              <block name='*Model_Space'><insert block='BA' layer='BRANDABSCHNITTE'/><insert block='BB' layer='BRANDABSCHNITTE'/></block>")
         Dim before As String = Resaved(file)
         Assert.False(Run(file, "AcScriptObjects_DRALAZO_Blk2Polyline"))
         Assert.Equal(before, IO.File.ReadAllText(file))
-        ' J4: two polylines are joined before the line on the same layer fails as a polyline.
+        ' CombinePolys: two polylines are joined before the line on the same layer fails as a polyline.
         file = Write("combine.dwg", "<block name='*Model_Space'>
                <polyline layer='BRANDABSCHNITTE_2014'><vertex at='0,0'/><vertex at='5,0'/></polyline>
                <polyline layer='BRANDABSCHNITTE_2014'><vertex at='0,0'/><vertex at='0,3'/></polyline>

@@ -5,10 +5,11 @@ Imports Teigha.Geometry
 Imports TORTERIO.TORTERIOAcadConn
 
 ''' <summary>
-''' J12-J15, J17-J21 and J23-J26 run through the example on hand-written drawings, then the rules
-''' they rest on: block insertion from a .dwg file, arc segmentation and rollback.
+''' The functions that insert, move and flatten blocks, fill their attributes, build room IDs, send
+''' commands and attach xrefs, through the example on hand-written drawings; then the rules they rest
+''' on: block insertion from a .dwg file, arc segmentation and rollback.
 ''' </summary>
-Public Class Jobs12to26Tests
+Public Class BlockAndAttributeTests
 
     ''' <summary>Attribute elements of "TAG=value" or "TAG=value@x,y", all 0.25 high.</summary>
     Private Shared Function Attribs(ParamArray atts As String()) As String
@@ -35,7 +36,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J12_BlkByPolyInsertsTheDwgBlockAtThePolylineMiddleWithTheDocumentName()
+    Public Sub BlkByPolyInsertsTheDwgBlockAtThePolylineMiddleWithTheDocumentName()
         Dim dir As String = NewFolder()
         Dim zb As String = Write(Path.Combine(dir, "ZB.dwg"), "<block name='*Model_Space'>
             <attdef tag='ZUSATZINFORMATION_1' string='vorgabe'/><attdef tag='RAUMNR' string='99' position='0,-1'/></block>")
@@ -54,14 +55,14 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J13_DKMIDGenBuildsIdFromKgnrGnrAndGnr2()
+    Public Sub DKMIDGenBuildsIdFromKgnrGnrAndGnr2()
         Dim file As String = Write("dkm.dwg", "<block name='*Model_Space'>" & Ins("GN_HMap", "DKM", "0,0", "KGNR=51234", "GNR=567", "GNR2=2", "ID=") & "</block>")
         Assert.True(Run(file, "AcScriptObjects_DKMIDGen"))
         Assert.Equal("051234-567-2", Att(Refs(file).Single(), "ID"))
     End Sub
 
     <Fact>
-    Public Sub J14_3DSimLegenSendsTheCommandsComputedFromTheUcsAndRefreezesTheLayer()
+    Public Sub ThreeDSimLegenSendsTheCommandsComputedFromTheUcsAndRefreezesTheLayer()
         Dim file As String = Write("sim.dwg", "<ucs origin='0,0,0' xaxis='1,0,0' yaxis='0,0.8,-0.6'/><layer name='EIS' frozen='true'/>
             <block name='*Model_Space'><line layer='EIS' start='0,0' end='1,0'/><line layer='OFFEN' start='0,0' end='0,1'/></block>")
         Assert.True(Run(file, "AcScriptObjects_3DSim_Legen"))
@@ -78,7 +79,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J15_MultiblockinsertExplodesTheFolderDrawingsAndPurgesTheirBlocks()
+    Public Sub MultiblockinsertExplodesTheFolderDrawingsAndPurgesTheirBlocks()
         Dim dir As String = NewFolder()
         Write(Path.Combine(dir, "B1_EG.dwg"), "<layer name='EG_WAND' color='1'/><block name='*Model_Space'><line layer='EG_WAND' start='0,0' end='5,0'/></block>")
         Write(Path.Combine(dir, "B1_OG.dwg"), "<block name='*Model_Space'><polyline layer='OG_WAND'><vertex at='0,0'/><vertex at='0,5'/></polyline></block>")
@@ -92,7 +93,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J17_Text2BlkPlacesBlocksAtMatchingTextsAndFillsThemFromTheCsvRow()
+    Public Sub Text2BlkPlacesBlocksAtMatchingTextsAndFillsThemFromTheCsvRow()
         Dim dir As String = NewFolder(), csv As String = Path.Combine(dir, "raeume.csv")
         IO.File.WriteAllLines(csv, {"R1;EG-01;Buero;12.5", "R9;EG-09;Lager;3"})
         Dim file As String = Write(Path.Combine(dir, "t2b.dwg"), "<block name='HB_RA_RAUMBLOCK'>" &
@@ -111,7 +112,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J18_WindowRepRightAlignsBreiteAndHoeheAtTheirOldPositionTurnedToZero()
+    Public Sub WindowRepRightAlignsBreiteAndHoeheAtTheirOldPositionTurnedToZero()
         Dim file As String = Write("fsw.dwg", "<block name='*Model_Space'><insert block='FENSTERACHSE' layer='F' position='0,0' rotation='90'>" &
             String.Concat({"BREITE", "HÖHE", "TYP"}.Select(Function(t, i) $"<attrib tag='{t}' string='1' position='1,{i + 2}' rotation='90' normal='0,0,-1'/>")) & "</insert></block>")
         Assert.True(Run(file, "AcScriptObjects_USERSPEC_FSW_WindowRep"))
@@ -128,7 +129,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J19_ViewDoorBlockKeepsTheFirstExplodedPolylineAndFillsRkvTpAndAks()
+    Public Sub ViewDoorBlockKeepsTheFirstExplodedPolylineAndFillsRkvTpAndAks()
         Dim door As String = "<line start='0,0' end='1,0'/><polyline><vertex at='0,0'/><vertex at='1,0'/><vertex at='1,2'/></polyline><polyline><vertex at='5,5'/><vertex at='6,6'/></polyline>"
         Dim file As String = Write("door.dwg", $"<block name='TUER'>{door}</block><block name='GAR-61-B0-xxx-TURNUMMER'>{door}</block>
             <block name='*Model_Space'><insert block='TUER' layer='TUEREN'/><insert block='TUER' layer='ANDERE' position='50,0'/>
@@ -151,7 +152,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J20_BlockBaseMoveBigMovesTheRoomBlockOntoTheRoomNumberWithTheSameNummer()
+    Public Sub BlockBaseMoveBigMovesTheRoomBlockOntoTheRoomNumberWithTheSameNummer()
         Dim file As String = Write("move.dwg", "<block name='*Model_Space'>" & Ins("BodenBIG4_mod", "B_126A", "0,0", "NUMMER=012345@1,1") &
             Ins("BIG-Raumnr", "B_126A", "10,5", "NUMMER=012345") & Ins("BodenBIG4_mod", "B_126A", "3,3", "NUMMER=999999") & "</block>")
         Assert.True(Run(file, "AcScriptObjects_BlockBaseMoveBIG"))
@@ -162,14 +163,14 @@ Public Class Jobs12to26Tests
         Near(New Point3d(3, 3, 0), brs(2).Position)
     End Sub
 
-    ''' <summary>The drawing of J21: a floor block with RAUM_ID P and room blocks with the numbers given.</summary>
+    ''' <summary>The drawing of IDGenBig: a floor block with RAUM_ID P and room blocks with the numbers given.</summary>
     Private Shared Function IdGenDrawing(ParamArray rooms As String()) As String
         Return Write("A_B_C_EG.dwg", "<block name='*Model_Space'>" & Ins("BIG_GESCHOSSTRAKT", "B_126A_GESCH", "0,0", "RAUM_ID=P") &
             String.Concat(rooms.Select(Function(r) Ins("BodenBIG4_mod", "B_126A", "0,0", r.Split(" "c)))) & "</block>")
     End Function
 
     <Fact>
-    Public Sub J21_IDGenBigWritesRaumIdBelowAnmerkungOrOverwritesIt()
+    Public Sub IDGenBigWritesRaumIdBelowAnmerkungOrOverwritesIt()
         Dim file As String = IdGenDrawing("Nummer=012345 Anmerkung=a@1,2", "Nummer=111222 Anmerkung=b@0,0 RAUM_ID=alt")
         Assert.True(Run(file, "AcScriptObjects_IDGenBig"))
         Dim brs As List(Of BlockReference) = Refs(file)
@@ -181,7 +182,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J23_RaumNummerBigJoinsTheLastTwoPartsOrChangesNoBlock()
+    Public Sub RaumNummerBigJoinsTheLastTwoPartsOrChangesNoBlock()
         Dim good As String = Ins("HB_RA_RAUMBLOCK", "R", "0,0", "RAUM_ID=090881-001-XX-012-345", "Raumbuchnummer=")
         Dim file As String = Write("rn.dwg", "<block name='*Model_Space'>" & good & "</block>")
         Assert.True(Run(file, "AcScriptObjects_RaumNummerBig"))
@@ -192,7 +193,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J24_KombiWestIdRewritesCharacters15To17AndSkipsATooShortValue()
+    Public Sub KombiWestIdRewritesCharacters15To17AndSkipsATooShortValue()
         Dim file As String = Write("kw.dwg", "<block name='*Model_Space'>" &
             Ins("HB_RA_RAUMBLOCK", "B_HB_RA_EINF_B", "0,0", "RAUM_ID=090881-001-EG-A999-12", "TUERSCHILDNUMMER=7") &
             Ins("HB_RA_RAUMBLOCK", "B_HB_RA_EINF_B", "0,0", "RAUM_ID=090881-001-EG-A999-12", "TUERSCHILDNUMMER=1.2") & "</block>")
@@ -201,7 +202,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J25_FlattenSegmentsTheArcIntoTheXYPlaneAndCopiesTheBlockAtZeroZ()
+    Public Sub FlattenSegmentsTheArcIntoTheXYPlaneAndCopiesTheBlockAtZeroZ()
         Dim file As String = Write("flat.dwg", "<block name='RB'><attdef tag='RAUM_ID'/><attdef tag='NAME' position='0,1'/></block>
             <block name='*Model_Space'><polyline layer='B_HB_RA_NGFL_G' elevation='5'><vertex at='0,0' bulge='1'/><vertex at='10,0'/><vertex at='10,5'/></polyline>" &
             "<insert block='RB' layer='B_HB_RA_EINF_B' position='3,4,7' rotation='90'>" & Attribs("RAUM_ID=R1@3,4,7", "NAME=Flur@3,5,7") & "</insert></block>")
@@ -221,7 +222,7 @@ Public Class Jobs12to26Tests
     End Sub
 
     <Fact>
-    Public Sub J26_XRefStapelStacksEveryMatchingDwgAsXrefOnDestLayer()
+    Public Sub XRefStapelStacksEveryMatchingDwgAsXrefOnDestLayer()
         Dim dir As String = NewFolder()
         For Each f As String In {"a.dwg", "b.dwg", Path.Combine("sub", "c.dwg")}
             Write(Path.Combine(dir, f), "<block name='*Model_Space'><line start='0,0' end='1,0'/></block>")
