@@ -66,19 +66,19 @@
             End If
 
 
-            ' The New Blocks--------
-            Dim NewBlockTable As Teigha.DatabaseServices.BlockTable =
+            ' The block definitions--------
+            Dim BlkTable As Teigha.DatabaseServices.BlockTable =
                 ta.GetObject(AcadDoc.Database.BlockTableId, Teigha.DatabaseServices.OpenMode.ForWrite)
             ' All block table records are visited; the spaces and anonymous blocks keep their
             ' names, so a filter like "*" renames only the named blocks.
-            For Each NewBTR As Teigha.DatabaseServices.ObjectId In NewBlockTable
-                Dim NewBTR1 As Teigha.DatabaseServices.BlockTableRecord =
-                    ta.GetObject(NewBTR, Teigha.DatabaseServices.OpenMode.ForWrite)
+            For Each BlkId As Teigha.DatabaseServices.ObjectId In BlkTable
+                Dim Blk As Teigha.DatabaseServices.BlockTableRecord =
+                    ta.GetObject(BlkId, Teigha.DatabaseServices.OpenMode.ForWrite)
                 '--- Name Filter
-                If Not NewBTR1.IsLayout AndAlso Not NewBTR1.IsAnonymous AndAlso NewBTR1.Name.ToLower Like pBlkNameFilter.ToLower Then
+                If Not Blk.IsLayout AndAlso Not Blk.IsAnonymous AndAlso Blk.Name.ToLower Like pBlkNameFilter.ToLower Then
                     ' Drawing "EG_Plan.dwg" and block "Tuer" give "EG_Plan_Tuer". A second run
                     ' with a matching filter prefixes again, giving "EG_Plan_EG_Plan_Tuer".
-                    NewBTR1.Name = System.IO.Path.GetFileNameWithoutExtension(AcadDoc.Name) & "_" & NewBTR1.Name
+                    Blk.Name = System.IO.Path.GetFileNameWithoutExtension(AcadDoc.Name) & "_" & Blk.Name
                 End If
             Next
 

@@ -219,25 +219,25 @@ Public Overrides Function executeFunction(AcadDoc As Bricscad.ApplicationService
 
                 For Each att As ObjectId In mBlk.AttributeCollection
 
-                    ' Despite its name, newAtt is the attribute of the source block. Its text
-                    ' goes to the attribute with the same tag on the copy.
-                    Dim newAtt As AttributeReference = AcadTrans.GetObject(att, OpenMode.ForWrite)
+                    ' The text of each attribute of the source block goes to the attribute with
+                    ' the same tag on the copy.
+                    Dim oldAtt As AttributeReference = AcadTrans.GetObject(att, OpenMode.ForWrite)
 
-                    Dim attConst As String = newAtt.TextString
-                    BlockRefSetAttValue(AcadTrans, newBlk.AttributeCollection, newAtt.Tag, attConst, False, False)
+                    Dim attConst As String = oldAtt.TextString
+                    BlockRefSetAttValue(AcadTrans, newBlk.AttributeCollection, oldAtt.Tag, attConst, False, False)
 
                     ' Placement properties are copied only when CopyAttributeposition is set.
                     ' The position is taken as is, including its Z.
                     If pCopyAttributeposition Then
 
-                        Dim attnewAtt As AttributeReference = BlockRefGetAttRef(AcadTrans, newBlk.AttributeCollection, newAtt.Tag, OpenMode.ForWrite)
+                        Dim newAtt As AttributeReference = BlockRefGetAttRef(AcadTrans, newBlk.AttributeCollection, oldAtt.Tag, OpenMode.ForWrite)
                         ' A tag missing on the copy yields Nothing and is skipped.
-                        If attnewAtt IsNot Nothing Then
-                            attnewAtt.Position=newAtt.Position
-                            attnewAtt.Rotation=newAtt.Rotation
-                            attnewAtt.Height=newAtt.Height
-                            attnewAtt.WidthFactor=newAtt.WidthFactor
-                            attnewAtt.Layer=newAtt.Layer
+                        If newAtt IsNot Nothing Then
+                            newAtt.Position=oldAtt.Position
+                            newAtt.Rotation=oldAtt.Rotation
+                            newAtt.Height=oldAtt.Height
+                            newAtt.WidthFactor=oldAtt.WidthFactor
+                            newAtt.Layer=oldAtt.Layer
                         End If
                     End If
                 Next

@@ -119,7 +119,7 @@ Public Class AcScriptObjects_DRALAZO_KilldoublePoly
                         ' later entries.
                         If Polyglob.IsErased = True Then GoTo _jump
                         For i As Integer = 1 To Coll.Count - 1
-                            Dim Start As Boolean = False
+                            Dim Duplicate As Boolean = False
                             Dim Polycheck As Teigha.DatabaseServices.Polyline = Coll(i)
 
 
@@ -129,13 +129,13 @@ Public Class AcScriptObjects_DRALAZO_KilldoublePoly
                                 ' counts match.
                                 If Polyglob.NumberOfVertices = 2 Then
                                     If Polyglob.GetPoint2dAt(0) = Polycheck.GetPoint2dAt(0) AndAlso Polyglob.GetPoint2dAt(1) = Polycheck.GetPoint2dAt(1) Then
-                                        Start = True
+                                        Duplicate = True
                                     End If
                                     ' Reversed order: A-B and B-A count as the same segment.
                                     If Polyglob.GetPoint2dAt(1) = Polycheck.GetPoint2dAt(0) AndAlso Polyglob.GetPoint2dAt(0) = Polycheck.GetPoint2dAt(1) Then
-                                        Start = True
+                                        Duplicate = True
                                     End If
-                                    If Start = True Then
+                                    If Duplicate = True Then
                                         ' The later entry is erased and the earlier one in the
                                         ' collection stays. Width and other properties are not
                                         ' compared.

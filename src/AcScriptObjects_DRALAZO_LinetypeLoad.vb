@@ -167,11 +167,11 @@ Public Class AcScriptObjects_DRALAZO_LinetypeLoad
                 End If
             Next
             For Each Linetype As String In LineTypesList
-                Dim strLine As String
+                Dim strName As String
                 ' The name runs up to the first comma. "*DASHED,Dashed __" gives "DASHED", and
                 ' "*X,a,b" gives "X".
-                strLine = Regex.Match(Linetype, "^\*(?<Name>[^,]*),").Groups("Name").Value
-                LoadLinetype(LineTypeFile, strLine)
+                strName = Regex.Match(Linetype, "^\*(?<Name>[^,]*),").Groups("Name").Value
+                LoadLinetype(LineTypeFile, strName)
             Next
         End Using
     End Sub

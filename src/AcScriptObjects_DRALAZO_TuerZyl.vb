@@ -68,8 +68,8 @@
                                                                                                        "", True, True, 0)
 
 
-            Dim specificSelSet As Bricscad.EditorInput.SelectionSet = TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, "AR_OT_TEXT*", "AROTEINF-B-------5--", False, False, "")
-            Dim specificObjects As Teigha.DatabaseServices.DBObjectCollection = TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(specificSelSet, Ta, Teigha.DatabaseServices.OpenMode.ForWrite)
+            Dim DoorSelSet As Bricscad.EditorInput.SelectionSet = TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, "AR_OT_TEXT*", "AROTEINF-B-------5--", False, False, "")
+            Dim DoorObjects As Teigha.DatabaseServices.DBObjectCollection = TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(DoorSelSet, Ta, Teigha.DatabaseServices.OpenMode.ForWrite)
 
             ' The layer name created above also matches the "_ZYL*" pattern used in this selection
             ' and the next one.
@@ -80,51 +80,51 @@
             Dim ZylObjectsTxt As Teigha.DatabaseServices.DBObjectCollection = TORTERIOAcadConn.TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ZylSelSetTxt, Ta, Teigha.DatabaseServices.OpenMode.ForWrite)
 
             '-2014.11.19 Let's find all doors and assign the closest ZYL block
-            Dim Aa As New Teigha.DatabaseServices.DBObjectCollection
+            Dim AssignedZyl As New Teigha.DatabaseServices.DBObjectCollection
             ' Every selected door must be a BlockReference; any other object type makes the loop
             ' cast throw and rolls back the whole run.
-            For Each Bb As Teigha.DatabaseServices.BlockReference In specificObjects
-                Dim Cc As New Teigha.DatabaseServices.DBObjectCollection
+            For Each Door As Teigha.DatabaseServices.BlockReference In DoorObjects
+                Dim Candidates As New Teigha.DatabaseServices.DBObjectCollection
                 ' Shared by the block scan and the text scan, so a text only takes first place
                 ' when it is nearer than the best block found.
                 Dim lastDist As Double = Double.MaxValue
                 If ZylObjects IsNot Nothing AndAlso ZylObjects.Count > 0 Then
-                    For Each Dd As Teigha.DatabaseServices.BlockReference In ZylObjects
-                        Dim currDist As Double = mmath.GetDist2d(Bb.Position, Dd.Position)
+                    For Each Zyl As Teigha.DatabaseServices.BlockReference In ZylObjects
+                        Dim currDist As Double = mmath.GetDist2d(Door.Position, Zyl.Position)
                         ' Only candidates closer than 2 drawing units to the door's insertion
                         ' point count; a door with none keeps its attribute unchanged.
                         If currDist < 2 Then
-                            ' Only item 0 of Cc is kept as the nearest: a new best goes to the
-                            ' front and all others are appended unsorted. Distances 1.5, 0.8, 1.2
-                            ' give the order 0.8, 1.5, 1.2. On a tie the candidate found first
+                            ' Only item 0 of Candidates is kept as the nearest: a new best goes to
+                            ' the front and all others are appended unsorted. Distances 1.5, 0.8,
+                            ' 1.2 give the order 0.8, 1.5, 1.2. On a tie the candidate found first
                             ' stays in front.
                             If currDist < lastDist Then
-                                If (Cc.Count = 0) Then
-                                    Cc.Add(Dd)
+                                If (Candidates.Count = 0) Then
+                                    Candidates.Add(Zyl)
                                 Else
-                                    Cc.Insert(0, Dd)
+                                    Candidates.Insert(0, Zyl)
                                 End If
                                 lastDist = currDist
                             Else
-                                Cc.Add(Dd)
+                                Candidates.Add(Zyl)
                             End If
                         End If
                     Next
                 End If
                 '******** Text
                 If ZylObjectsTxt IsNot Nothing AndAlso ZylObjectsTxt.Count > 0 Then
-                    For Each Dd As Teigha.DatabaseServices.DBText In ZylObjectsTxt
-                        Dim currDist As Double = mmath.GetDist2d(Bb.Position, Dd.Position)
+                    For Each Zyl As Teigha.DatabaseServices.DBText In ZylObjectsTxt
+                        Dim currDist As Double = mmath.GetDist2d(Door.Position, Zyl.Position)
                         If currDist < 2 Then
                             If currDist < lastDist Then
-                                If (Cc.Count = 0) Then
-                                    Cc.Add(Dd)
+                                If (Candidates.Count = 0) Then
+                                    Candidates.Add(Zyl)
                                 Else
-                                    Cc.Insert(0, Dd)
+                                    Candidates.Insert(0, Zyl)
                                 End If
                                 lastDist = currDist
                             Else
-                                Cc.Add(Dd)
+                                Candidates.Add(Zyl)
                             End If
                         End If
                     Next
@@ -133,42 +133,42 @@
                 '**** Hier sowohl mit Blk als auch Txt testen. Hab ich nur ZylTxt 
                 Dim bestZylBlk As Teigha.DatabaseServices.BlockReference = Nothing
                 Dim bestZylTxt As Teigha.DatabaseServices.DBText = Nothing
-                If Cc.Count > 0 Then
-                    If TypeOf (Cc.Item(0)) Is Teigha.DatabaseServices.BlockReference Then
-                        bestZylBlk = Cc.Item(0)
+                If Candidates.Count > 0 Then
+                    If TypeOf (Candidates.Item(0)) Is Teigha.DatabaseServices.BlockReference Then
+                        bestZylBlk = Candidates.Item(0)
                     Else
-                        bestZylTxt = Cc.Item(0)
+                        bestZylTxt = Candidates.Item(0)
                     End If
                 End If
                 If bestZylBlk IsNot Nothing Then
-                    Dim drawLine As New Teigha.DatabaseServices.Line(Bb.Position, bestZylBlk.Position)
+                    Dim drawLine As New Teigha.DatabaseServices.Line(Door.Position, bestZylBlk.Position)
                     drawLine.LayerId = lay_id
                     BTRec.AppendEntity(drawLine)
                     Ta.AddNewlyCreatedDBObject(drawLine, True)
                     ' Doors are matched independently, so one cylinder near two doors is assigned
                     ' to both and added here once per door.
-                    Aa.Add(bestZylBlk)
+                    AssignedZyl.Add(bestZylBlk)
 
                     bestZylBlk.LayerId = lay_id
                     Dim ZylNr As String = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(Ta, bestZylBlk.AttributeCollection, "ZYLINDERNUMMER")
                     If ZylNr = String.Empty Then ZylNr = bestZylBlk.Name
-                    TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(Ta, Bb.AttributeCollection, "SCHLIESSANL_NR", ZylNr, False, False)
+                    TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(Ta, Door.AttributeCollection, "SCHLIESSANL_NR", ZylNr, False, False)
                 ElseIf bestZylTxt IsNot Nothing Then
-                    Dim drawLine As New Teigha.DatabaseServices.Line(Bb.Position, bestZylTxt.Position)
+                    Dim drawLine As New Teigha.DatabaseServices.Line(Door.Position, bestZylTxt.Position)
                     drawLine.LayerId = lay_id
                     BTRec.AppendEntity(drawLine)
                     Ta.AddNewlyCreatedDBObject(drawLine, True)
-                    Aa.Add(bestZylTxt)
+                    AssignedZyl.Add(bestZylTxt)
 
                     bestZylTxt.LayerId = lay_id
                     ' The whole text string is written as the number, without trimming.
                     Dim ZylNr As String = bestZylTxt.TextString
-                    TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(Ta, Bb.AttributeCollection, "SCHLIESSANL_NR", ZylNr, False, False)
+                    TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(Ta, Door.AttributeCollection, "SCHLIESSANL_NR", ZylNr, False, False)
                 End If
             Next
-            If Aa IsNot Nothing AndAlso Aa.Count > 0 Then
+            If AssignedZyl IsNot Nothing AndAlso AssignedZyl.Count > 0 Then
                 ' Reports assignments against all selected doors, e.g. "3 von 10 zugewiesen".
-                AcadDoc.Editor.WriteMessage(Aa.Count & " von " & specificObjects.Count & " zugewiesen")
+                AcadDoc.Editor.WriteMessage(AssignedZyl.Count & " von " & DoorObjects.Count & " zugewiesen")
             Else
                 AcadDoc.Editor.WriteMessage("Keine Zylinder zugewiesen")
             End If

@@ -87,10 +87,10 @@
                             ' saved.
                             blockReference.Explode(objColl)
                             blockReference.Erase()
-                            For Each ex As Teigha.DatabaseServices.Entity In objColl
-                                ex.Layer = pDestLayer
-                                BTRec.AppendEntity(ex)
-                                ta.AddNewlyCreatedDBObject(ex, True)
+                            For Each part As Teigha.DatabaseServices.Entity In objColl
+                                part.Layer = pDestLayer
+                                BTRec.AppendEntity(part)
+                                ta.AddNewlyCreatedDBObject(part, True)
                             Next
                         Else
                             ' Without a destination layer the parts keep their own layers.

@@ -168,16 +168,16 @@ Public Class AcScriptObjects_TORTERIOText2Block
                                         ' whose alignment point is not set) to the block's
                                         ' insertion point, so differences in elevation are ignored.
                                         Dim tPos As Point3d = If(dt.HorizontalMode = TextHorizontalMode.TextLeft, dt.Position, dt.AlignmentPoint)
-                                        Dim dx As Double = mmath.GetDist2d(tPos, br.Position)
+                                        Dim textDist As Double = mmath.GetDist2d(tPos, br.Position)
                                         ' Both tests are strict. A text exactly MaxDist away
                                         ' is rejected, and on equal distances the text found
                                         ' first is kept. Example with MaxDist 2 and the block
                                         ' at (0,0): texts at (1.5,0) and (0,1.2) give 1.5 and
                                         ' 1.2, so the second wins. A text at (2,0) is never
                                         ' taken.
-                                        If dx < pMaxDist AndAlso dx < dist Then
+                                        If textDist < pMaxDist AndAlso textDist < dist Then
                                             distText = dt
-                                            dist = dx
+                                            dist = textDist
                                         End If
 
                                     End If

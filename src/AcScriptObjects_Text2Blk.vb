@@ -230,9 +230,9 @@ Category("Function-Details")> _
 
                 Dim dboc As DBObjectCollection = SelectionSet_to_DBObjectCollection(selset, ta, OpenMode.ForRead)
 
-                For Each db As Entity In dboc
-                    If TypeOf db Is DBText Then
-                        Dim dbt As DBText = db
+                For Each ent As Entity In dboc
+                    If TypeOf ent Is DBText Then
+                        Dim dbt As DBText = ent
                         If dbt.TextString Like pTextFilter Then
 
                             ' The block takes the text's position and rotation.

@@ -64,7 +64,7 @@ Public Class AcScriptObjects_USERSPEC_FSW_WindowRep
             Tr = AcadDoc.Database.TransactionManager.StartTransaction
             Lock = AcadDoc.LockDocument
 
-            Dim oBlkTbl As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(Tr, AcadDoc.Database, Teigha.DatabaseServices.OpenMode.ForWrite)
+            Dim oModelSpace As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(Tr, AcadDoc.Database, Teigha.DatabaseServices.OpenMode.ForWrite)
 
             ' Fensterachsen und Türachsen auslesen
             Dim ssetBlockReferencesPBP As SelectionSet = TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, "FENSTERACHSE,TÜRACHSE", "*", True, False, "")

@@ -81,11 +81,11 @@ Public Class AcScriptObjects_USERSPEC_View_DoorBlock
             ' Each selected object is cast to BlockReference. Anything else throws, and the
             ' whole run ends in the Catch with nothing committed.
             For Each br As BlockReference In dbcoll
-                Dim dbcoll2 As DBObjectCollection = TORTERIOAcTools.BlockRefExplode(trans, AcadDoc.Database, br)
+                Dim parts As DBObjectCollection = TORTERIOAcTools.BlockRefExplode(trans, AcadDoc.Database, br)
                 ' Reset per block, so each block keeps at most one polyline. Later polylines
                 ' and all non-polyline entities are erased.
                 Dim first As Boolean = False
-                For Each ent As Entity In dbcoll2
+                For Each ent As Entity In parts
                     Debug.Print(ent.ToString)
                     If Not first AndAlso TypeOf ent Is Polyline Then
                         'nur die erste Pline auf dem Destlayer ablegen.

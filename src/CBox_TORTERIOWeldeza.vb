@@ -211,10 +211,10 @@ Public Class AcScriptObjects_IDGenBig
             ' The first selected block supplies the text style and height for every new
             ' attribute. With no matching block, or a first block without attributes, this
             ' throws and nothing is committed.
-            Dim Ref1 As BlockReference = blocks(0)
-            Dim RefAttPref As AttributeReference = tx.GetObject(Ref1.AttributeCollection(0), OpenMode.ForRead)
-            Dim AttStyleID As ObjectId = RefAttPref.TextStyleId
-            Dim AttHeight As Double = RefAttPref.Height
+            Dim FirstRef As BlockReference = blocks(0)
+            Dim FirstAttRef As AttributeReference = tx.GetObject(FirstRef.AttributeCollection(0), OpenMode.ForRead)
+            Dim AttStyleID As ObjectId = FirstAttRef.TextStyleId
+            Dim AttHeight As Double = FirstAttRef.Height
 
             Dim docname As String = System.IO.Path.GetFileNameWithoutExtension(AcadDoc.Name)
             Dim fnArray = docname.Split("_")
@@ -226,8 +226,8 @@ Public Class AcScriptObjects_IDGenBig
             Dim GeschossBlock = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ssGeschossblock, tx, OpenMode.ForWrite)
             ' The ID prefix comes from the first BIG_GESCHOSSTRAKT block on layer
             ' B_126A_GESCH. If no such block exists, the run ends without a commit.
-            Dim Ref2 As BlockReference = GeschossBlock(0)
-            Dim Geschossnummer = TORTERIOAcTools.BlockRefGetAttValue(tx, Ref2.AttributeCollection, "RAUM_ID")
+            Dim GeschossRef As BlockReference = GeschossBlock(0)
+            Dim Geschossnummer = TORTERIOAcTools.BlockRefGetAttValue(tx, GeschossRef.AttributeCollection, "RAUM_ID")
 
             docname = Geschossnummer
             For Each Ref As BlockReference In blocks
@@ -392,10 +392,10 @@ Public Class AcScriptObjects_IDGenBigGesch
             Dim ss = TORTERIOAcTools.getSelectionSet_ByBlockNames(AcadDoc.Editor, pSearchBlkName, pSearchLayer, True, False, "")
             Dim blocks = TORTERIOAcTools.SelectionSet_to_DBObjectCollection(ss, tx, OpenMode.ForWrite)
 
-            Dim Ref1 As BlockReference = blocks(0)
-            Dim RefAttPref As AttributeReference = tx.GetObject(Ref1.AttributeCollection(0), OpenMode.ForRead)
-            Dim AttStyleID As ObjectId = RefAttPref.TextStyleId
-            Dim AttHeight As Double = RefAttPref.Height
+            Dim FirstRef As BlockReference = blocks(0)
+            Dim FirstAttRef As AttributeReference = tx.GetObject(FirstRef.AttributeCollection(0), OpenMode.ForRead)
+            Dim AttStyleID As ObjectId = FirstAttRef.TextStyleId
+            Dim AttHeight As Double = FirstAttRef.Height
             Dim docname As String = System.IO.Path.GetFileNameWithoutExtension(AcadDoc.Name)
             Dim fnArray = docname.Split("_")
             ' Here the floor code is the fifth underscore-separated part of the file name.
@@ -430,11 +430,11 @@ Public Class AcScriptObjects_IDGenBigGesch
                     ' are created only for blocks that lack one.
                     TORTERIOAcTools.BlockRefSetAttValue(tx, Ref.AttributeCollection, "RAUM_ID", RaumID, False, False)
                 Else
-                    Dim AttrefAnmerkung As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(tx, Ref.AttributeCollection, "W_m3", OpenMode.ForRead)
+                    Dim AttrefWm3 As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(tx, Ref.AttributeCollection, "W_m3", OpenMode.ForRead)
                     Dim NewAttRef As New AttributeReference(New Point3d(0, 0, 0), RaumID, "RAUM_ID", AttStyleID)
                     NewAttRef.Layer = pNewLayer
                     NewAttRef.Height = AttHeight
-                    NewAttRef.Position = New Point3d(AttrefAnmerkung.Position.X, AttrefAnmerkung.Position.Y - (AttHeight * 1.5), 0)
+                    NewAttRef.Position = New Point3d(AttrefWm3.Position.X, AttrefWm3.Position.Y - (AttHeight * 1.5), 0)
                     Ref.AttributeCollection.AppendAttribute(NewAttRef)
                 End If
 

@@ -137,12 +137,12 @@ Module mmath
 
         ' Positions become lengths so that the 0.01 slack at each end is in drawing units, not in
         ' fractions of the line.
-        Dim LenG23 As Double = GetDist2d(g12, g11)
-        tmp1 = f1 * LenG23
-        Dim LenG21 As Double = GetDist2d(g22, g21)
-        tmp2 = f2 * LenG21
+        Dim LenG1 As Double = GetDist2d(g12, g11)
+        tmp1 = f1 * LenG1
+        Dim LenG2 As Double = GetDist2d(g22, g21)
+        tmp2 = f2 * LenG2
 
-        If ((tmp1 >= -0.01 AndAlso tmp1 <= LenG23 + 0.01) OrElse Ext1) AndAlso ((tmp2 >= -0.01 AndAlso tmp2 <= LenG21 + 0.01) OrElse Ext2) AndAlso Not Algo2 Then
+        If ((tmp1 >= -0.01 AndAlso tmp1 <= LenG1 + 0.01) OrElse Ext1) AndAlso ((tmp2 >= -0.01 AndAlso tmp2 <= LenG2 + 0.01) OrElse Ext2) AndAlso Not Algo2 Then
 
             x = g11.X + (g12.X - g11.X) * f1
             y = g11.Y + (g12.Y - g11.Y) * f1
