@@ -146,12 +146,6 @@ Public Overrides Function executeFunction(AcadDoc As Bricscad.ApplicationService
             End If
         Next
 
-        Dim oSel As Bricscad.EditorInput.SelectionSet
-        oSel=Nothing
-
-        Dim acDocObjCol As Teigha.DatabaseServices.DBObjectCollection
-        acDocObjCol=SelectionSet_to_DBObjectCollection(oSel, AcadTrans, OpenMode.ForWrite)
-        Dim cnt As Long
         Dim PolysToAdd As DBObjectCollection
         Dim BlocksToAdd As DBObjectCollection
         PolysToAdd= New DBObjectCollection()
@@ -167,14 +161,13 @@ Public Overrides Function executeFunction(AcadDoc As Bricscad.ApplicationService
             ' StringDictionary keys ignore case, so both tests ignore case.
             If (ent.Layer.ToLower Like pLayernames.ToLower) OrElse mLayNames.ContainsKey(ent.Layer) Then
                 If TypeOf ent Is Polyline Then
-                    cnt+=1
 
                     Dim mPoly As Polyline
                     mPoly=CType(ent, Polyline)
                     Dim newPoly As Polyline
                     newPoly = New Polyline()
                     Dim pts As Point3dCollection
-                    pts = CurveToPoints_SegArcsOnly(CType(mPoly, Curve), 0.05)
+                    pts = CurveToPoints_SegArcsOnly(mPoly, 0.05)
                     For j As Integer = 0 To pts.Count - 1
 
                         Dim pt3d As Point3d
@@ -223,8 +216,7 @@ Public Overrides Function executeFunction(AcadDoc As Bricscad.ApplicationService
                     ' the same tag on the copy.
                     Dim oldAtt As AttributeReference = AcadTrans.GetObject(att, OpenMode.ForWrite)
 
-                    Dim attConst As String = oldAtt.TextString
-                    BlockRefSetAttValue(AcadTrans, newBlk.AttributeCollection, oldAtt.Tag, attConst, False, False)
+                    BlockRefSetAttValue(AcadTrans, newBlk.AttributeCollection, oldAtt.Tag, oldAtt.TextString, False, False)
 
                     ' Placement properties are copied only when CopyAttributeposition is set.
                     ' The position is taken as is, including its Z.
@@ -452,7 +444,6 @@ Public Class AcScriptObjects_XRefStapel
         AcadTrans=Nothing
         Dim Lock As DocumentLock
         Lock=Nothing
-        Dim LayoutName As String = ""
         Dim ccDoc As BricscadApp.AcadDocument = Nothing
         Try
 
@@ -620,7 +611,6 @@ Public Class AcScriptObjects_XRefStapel
     ''' default Extents3d comes back.
     ''' </summary>
     Private Function GetGeschExtsFromFile(acadapp As Bricscad.ApplicationServices.Application, filename As String) As Extents3d
-        Dim ret As Extents3d
 
         Dim tmpDB As Database
         ' A database with no default content and not tied to a document, filled only from the

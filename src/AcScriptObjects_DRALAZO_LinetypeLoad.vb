@@ -189,15 +189,13 @@ Public Class AcScriptObjects_DRALAZO_LinetypeLoad
                      Teigha.DatabaseServices.OpenMode.ForRead), _
                     Teigha.DatabaseServices.LinetypeTable)
             If linetypeTable.Has(LineStyle) = False Then
-                If linetypeTable.Has(LineStyle) = False Then
-                    Try
-                        ' Load errors are swallowed, so a name that cannot be loaded is skipped
-                        ' silently.
-                        _Database.LoadLineTypeFile(LineStyle, LineStyleFile)
-                    Catch ex As System.Exception
+                Try
+                    ' Load errors are swallowed, so a name that cannot be loaded is skipped
+                    ' silently.
+                    _Database.LoadLineTypeFile(LineStyle, LineStyleFile)
+                Catch ex As System.Exception
 
-                    End Try
-                End If
+                End Try
             Else
                 ForceLinetypeReload(LineStyleFile, LineStyle)
             End If

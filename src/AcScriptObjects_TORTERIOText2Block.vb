@@ -71,8 +71,6 @@ Public Class AcScriptObjects_TORTERIOText2Block
         End Get
     End Property
     Public Overrides Function AcScriptItemDescriptionsLong() As String
-        Dim OUT As String = ""
-
         If CBoxBase.LanguageCodeShort.ToUpper.StartsWith("DE") Then
             Return "Text zu Block finden"
         Else

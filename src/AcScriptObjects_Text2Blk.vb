@@ -252,7 +252,7 @@ Category("Function-Details")> _
                                     ' discarded.
                                     Dim st() As String = pSpalte2AttName.Split(";")
                                     For Each s As String In st
-                                        Dim idat As Integer = CInt(s.Split("|")(0).ToString)
+                                        Dim idat As Integer = CInt(s.Split("|")(0))
                                         Dim att As String = s.Split("|")(1)
 
                                         BlockRefSetAttValue(ta, newbr.AttributeCollection, att, splitted(idat), False, False)

@@ -90,11 +90,11 @@ Public Class AcScriptObjects_USERSPEC_FSW_WindowRep
                         atref.AlignmentPoint = ZentrumText
                         ' The label is turned 90° less than the block. A block at 90° gives a
                         ' label at 0°, and a block at 180° gives a label at 90°.
-                        atref.Rotation = block_.Rotation + -(Math.PI / 2)
+                        atref.Rotation = block_.Rotation - Math.PI / 2
                     ElseIf Winkel > 160 AndAlso Winkel < 200 AndAlso (atref.Tag.ToUpper = "BREITE" OrElse atref.Tag.ToUpper = "HÖHE") Then
                         atref.HorizontalMode = TextHorizontalMode.TextRight
                         atref.AlignmentPoint = ZentrumText
-                        atref.Rotation = block_.Rotation + -(Math.PI / 2)
+                        atref.Rotation = block_.Rotation - Math.PI / 2
                     Else
                         ' Other labels are put back at the position read before the normal was
                         ' changed.

@@ -82,11 +82,9 @@ Public Class AcScriptObjects_BlockBaseMoveBIG
             ' with an equal NUMMER wins. Blocks with no match keep their position.
             For Each blk As BlockReference In blocks
                 Dim strNummer = TORTERIOAcTools.BlockRefGetAttValue(tx, blk.AttributeCollection, "NUMMER")
-                Dim blFound = False
                 For Each Rblk As BlockReference In Rblocks
                     Dim strNummer2 = TORTERIOAcTools.BlockRefGetAttValue(tx, Rblk.AttributeCollection, "NUMMER")
                     If strNummer = strNummer2 Then
-                        blFound = True
                         ' The block is displaced as a whole, so its attributes move with it.
                         blk.TransformBy(Matrix3d.Displacement(Rblk.Position - blk.Position))
                         Exit For

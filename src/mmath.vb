@@ -100,7 +100,6 @@ Module mmath
         ' past its ends, and Ext2 does the same for the second.
         Dim SPnt As New Point3d(Double.MaxValue, Double.MaxValue, Double.MaxValue)
         Dim x, y As Double
-        Dim IntersectPoint As Boolean = False
         Dim Algo1 As Boolean = False
         Dim Algo2 As Boolean = False
         Dim tmp1, tmp2, f1, f2, z As Double
@@ -147,7 +146,6 @@ Module mmath
             x = g11.X + (g12.X - g11.X) * f1
             y = g11.Y + (g12.Y - g11.Y) * f1
             SPnt = New Point3d(x, y, 0)
-            IntersectPoint = True
         Else
 
         End If
