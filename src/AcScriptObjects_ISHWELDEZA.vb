@@ -372,7 +372,7 @@ End Class
             ' about 53.13° and xlDegAngle is about 36.87.
             zrXY = Math.Sqrt(zx * zx + zy * zy)
 
-            zwAngle = mmath.AngleFromXAxis(New Point3d(0.0, 0.0, 0.0), New Point3d(zrXY, zz, 0.0))
+            zwAngle = mmath.AngleFromXAxis(Point3d.Origin, New Point3d(zrXY, zz, 0.0))
 
             ' A Z axis of (0,0,1) gives an elevation of 90° and a tilt of 0, so the first
             ' rotation turns by 0.
@@ -381,7 +381,7 @@ End Class
             Dim xlZAngle As Double
             ' This is the direction of the UCS X axis in the world XY plane. An X axis of
             ' (0,1,0) gives 90°.
-            xlZAngle = mmath.AngleFromXAxis(New Point3d(0.0, 0.0, 0.0),
+            xlZAngle = mmath.AngleFromXAxis(Point3d.Origin,
                                             New Point3d(
                                             AcadDoc.Editor.CurrentUserCoordinateSystem.CoordinateSystem3d.Xaxis.X,
                                             AcadDoc.Editor.CurrentUserCoordinateSystem.CoordinateSystem3d.Xaxis.Y, 0.0))

@@ -142,7 +142,7 @@ Category("Function-Details")> _
                     ' A failing drawing is reported and skipped, and the remaining files are still
                     ' inserted.
                     Try
-                        Dim id As ObjectId = BlockRefInsert(ta, modsp, dwg, New Point3d(0, 0, 0), lid, New Scale3d(1, 1, 1), 0, True, TORTERIOMessaging.MsgTypes.All)
+                        Dim id As ObjectId = BlockRefInsert(ta, modsp, dwg, Point3d.Origin, lid, New Scale3d(1, 1, 1), 0, True, TORTERIOMessaging.MsgTypes.All)
 
                         Dim tmpbr As BlockReference = ta.GetObject(id, OpenMode.ForWrite)
                         If pdoExplode Then

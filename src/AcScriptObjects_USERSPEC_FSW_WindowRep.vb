@@ -77,7 +77,7 @@ Public Class AcScriptObjects_USERSPEC_FSW_WindowRep
                     Dim ZentrumText As Teigha.Geometry.Point3d = atref.Position()
                     ' Every attribute, including the ones left in place, gets the world Z axis
                     ' as its normal.
-                    atref.Normal = New Teigha.Geometry.Vector3d(0.0, 0.0, 1.0)
+                    atref.Normal = Teigha.Geometry.Vector3d.ZAxis
                     ' Block rotation in whole degrees, rounded by CInt; for example, a
                     ' rotation of π/2 gives 90. Only the 71–109 and 161–199 bands are treated
                     ' as "about 90" and "about 180".

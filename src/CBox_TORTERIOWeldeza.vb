@@ -238,7 +238,7 @@ Public Class AcScriptObjects_IDGenBig
                     Attref.TextString = RaumID
                 Else
                     Dim AttrefAnmerkung As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(tx, Ref.AttributeCollection, "Anmerkung", OpenMode.ForRead)
-                    Dim NewAttRef As New AttributeReference(New Point3d(0, 0, 0), RaumID, "RAUM_ID", AttStyleID)
+                    Dim NewAttRef As New AttributeReference(Point3d.Origin, RaumID, "RAUM_ID", AttStyleID)
                     NewAttRef.Layer = pNewLayer
                     NewAttRef.Height = AttHeight
                     ' The new attribute goes 1.5 text heights below the Anmerkung attribute.
@@ -429,7 +429,7 @@ Public Class AcScriptObjects_IDGenBigGesch
                     TORTERIOAcTools.BlockRefSetAttValue(tx, Ref.AttributeCollection, "RAUM_ID", RaumID, False, False)
                 Else
                     Dim AttrefWm3 As AttributeReference = TORTERIOAcTools.BlockRefGetAttRef(tx, Ref.AttributeCollection, "W_m3", OpenMode.ForRead)
-                    Dim NewAttRef As New AttributeReference(New Point3d(0, 0, 0), RaumID, "RAUM_ID", AttStyleID)
+                    Dim NewAttRef As New AttributeReference(Point3d.Origin, RaumID, "RAUM_ID", AttStyleID)
                     NewAttRef.Layer = pNewLayer
                     NewAttRef.Height = AttHeight
                     NewAttRef.Position = New Point3d(AttrefWm3.Position.X, AttrefWm3.Position.Y - (AttHeight * 1.5), 0)

@@ -5,8 +5,8 @@ Module mmath
     Const PI2Neg As Double = -PI2
     Const PINeg As Double = -PI
     ''' <summary>
-    ''' CmpVal, CmpBE and CmpPoint all share this tolerance in drawing units, so changing it changes
-    ''' every equality, on-line and on-vertex test here.
+    ''' CmpVal, CmpBE, CmpPoint and the segment ends of IntersectionVector all share this tolerance in
+    ''' drawing units, so changing it changes every equality, on-line, on-vertex and crossing test here.
     ''' </summary>
     Public Tolerance As Double = 0.01
 
@@ -134,14 +134,14 @@ Module mmath
             Algo2 = True
         End If
 
-        ' Positions become lengths so that the 0.01 slack at each end is in drawing units, not in
-        ' fractions of the line.
+        ' Positions become lengths so that the Tolerance slack at each end is in drawing units, not
+        ' in fractions of the line.
         Dim LenG1 As Double = GetDist2d(g12, g11)
         tmp1 = f1 * LenG1
         Dim LenG2 As Double = GetDist2d(g22, g21)
         tmp2 = f2 * LenG2
 
-        If ((tmp1 >= -0.01 AndAlso tmp1 <= LenG1 + 0.01) OrElse Ext1) AndAlso ((tmp2 >= -0.01 AndAlso tmp2 <= LenG2 + 0.01) OrElse Ext2) AndAlso Not Algo2 Then
+        If ((tmp1 >= -Tolerance AndAlso tmp1 <= LenG1 + Tolerance) OrElse Ext1) AndAlso ((tmp2 >= -Tolerance AndAlso tmp2 <= LenG2 + Tolerance) OrElse Ext2) AndAlso Not Algo2 Then
 
             x = g11.X + (g12.X - g11.X) * f1
             y = g11.Y + (g12.Y - g11.Y) * f1
