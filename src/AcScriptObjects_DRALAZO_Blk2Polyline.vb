@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Xml.Serialization
-Imports CBox_BASE
 
 ''' <summary>
 ''' Turns each block reference on the block layer into one two-vertex polyline with width on the

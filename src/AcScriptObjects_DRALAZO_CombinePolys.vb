@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Xml.Serialization
-Imports CBox_BASE
 
 ''' <summary>
 ''' Extends polylines on the layer with the far end point of other polylines that share an end point

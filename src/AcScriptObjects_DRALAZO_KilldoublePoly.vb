@@ -1,6 +1,5 @@
 Imports System.ComponentModel
 Imports System.Xml.Serialization
-Imports CBox_BASE
 
 ''' <summary>
 ''' Erases polylines on the layer that repeat an earlier one with the same two vertices, in the same

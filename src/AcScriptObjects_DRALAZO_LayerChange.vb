@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Xml.Serialization
-Imports CBox_BASE
 
 ''' <summary>
 ''' Sets colour and linetype on one layer, then sets every entity on that layer to ByLayer so it

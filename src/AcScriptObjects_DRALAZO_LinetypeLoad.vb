@@ -20,7 +20,6 @@ Imports TeighaRXObject = Teigha.Runtime.RXObject
 Imports BrxEntityJig = Bricscad.Internal.EntityJig
 Imports BrxDefinedJig = Bricscad.Internal.DefinedJig
 Imports TeighaDefinedJig = Teigha.Runtime.DefinedJig
-Imports CBox_BASE
 
 
 ''' <summary>

@@ -1,7 +1,6 @@
 
 Imports TORTERIO.TORTERIOTools
 Imports TORTERIO.TORTERIOAcadConn
-Imports TORTERIO.TORTERIOMessaging
 
 Imports Teigha.DatabaseServices
 Imports Teigha.BoundaryRepresentation
