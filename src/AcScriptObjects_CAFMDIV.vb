@@ -542,14 +542,14 @@ Public Class AcScriptObjects_XRefStapel
                     polyWidth = InExt.MaxPoint.X-InExt.MinPoint.X
                     Dim polyHeight As Double
                     polyHeight = InExt.MaxPoint.Y-InExt.MinPoint.Y
-                    Dim linliTbr As Double
+                    Dim clipMargin As Double
                     ' The margin is a tenth of the mean side length, e.g. extents of 100 by 40
                     ' give (100+40)/2*0.1 = 7, added on every side of the clip rectangle.
-                    linliTbr = ((polyWidth+polyHeight)/2)*0.1
+                    clipMargin = ((polyWidth+polyHeight)/2)*0.1
                     Dim pt2dCol As Point2dCollection
                     pt2dCol = New Point2dCollection()
-                    pt2dCol.Add(New Point2d(InExt.MinPoint.X-linliTbr, InExt.MinPoint.Y-linliTbr))
-                    pt2dCol.Add(New Point2d(InExt.MaxPoint.X+linliTbr, InExt.MaxPoint.Y+linliTbr))
+                    pt2dCol.Add(New Point2d(InExt.MinPoint.X-clipMargin, InExt.MinPoint.Y-clipMargin))
+                    pt2dCol.Add(New Point2d(InExt.MaxPoint.X+clipMargin, InExt.MaxPoint.Y+clipMargin))
 
 
                     Dim spatialFilterDef As New Teigha.DatabaseServices.Filters.SpatialFilterDefinition(pt2dCol, Vector3d.ZAxis, 0, 0, 0, True)

@@ -145,7 +145,7 @@ Public Class AcScriptObjects_CALREVEX_HIDChange
                     Dim filepath As String = splitted(2)
                     Dim OldID As String = splitted(0)
                     Dim newID As String = splitted(1)
-                    Dim modelname As String = splitted(3)
+                    Dim blockname As String = splitted(3)
 
                     Dim HidTag As String = splitted(5)
 
@@ -195,7 +195,7 @@ Public Class AcScriptObjects_CALREVEX_HIDChange
                             ' The result is appended to the row. For example, two changed
                             ' references turn "...;TAG" into "...;TAG;2". On failure the exception
                             ' message is appended instead.
-                            Dim _count As Integer = ChangeHid(modsp, trans, HidTag, modelname, OldID, newID)
+                            Dim _count As Integer = ChangeHid(modsp, trans, HidTag, blockname, OldID, newID)
                             ln = ln & ";" & _count.ToString
                         Catch ex As Exception
                             ln = ln & ";" & ex.Message

@@ -145,8 +145,8 @@ Public Class AcScriptObjects_DRALAZO_Blk2Polyline
                             _modelSpace.AppendEntity(newpoly)
                             _trans.AddNewlyCreatedDBObject(newpoly, True)
                             ' Blocktemp löschen
-                            For Each coll In _CollExpl
-                                CType(coll, Teigha.DatabaseServices.Entity).Erase()
+                            For Each part In _CollExpl
+                                CType(part, Teigha.DatabaseServices.Entity).Erase()
                             Next
 
                         End If

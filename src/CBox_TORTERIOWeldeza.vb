@@ -519,8 +519,8 @@ Public Class AcScriptObjects_RaumNummerBig
                 ' RAUM_ID must have at least five dash-separated parts.
                 ' "090881-001-XX-012-345" gives "012345". Fewer parts throw, and no block is
                 ' updated.
-                Dim blckstr As String() = RaumID.Split("-")
-                Dim geschRaum As String = blckstr(3) & blckstr(4)
+                Dim raumIdParts As String() = RaumID.Split("-")
+                Dim geschRaum As String = raumIdParts(3) & raumIdParts(4)
                 TORTERIOAcTools.BlockRefSetAttValue(tx, Ref.AttributeCollection, "Raumbuchnummer", geschRaum, False, False)
             Next
 
